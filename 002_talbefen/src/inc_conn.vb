@@ -64,12 +64,12 @@ Public Class inc_conn
             .StrDbName = pub_base64decode("REJfTkFNRQ==")
             .StrUid = pub_base64decode("REJfVVNFUg==")
         End With
-        Dim root As Xml.XmlNode
-        Dim configel As Xml.XmlNode
+        Dim root As System.Xml.XmlNode
+        Dim configel As System.Xml.XmlNode
 
-        Dim xmldoc As Xml.XmlDocument
+        Dim xmldoc As System.Xml.XmlDocument
         Dim i, intii
-        xmldoc = New Xml.XmlDocument
+        xmldoc = New System.Xml.XmlDocument
         xmldoc.Load(m_page.Server.MapPath("/bin/config.xml"))
         For i = 0 To xmldoc.ChildNodes.Count - 1
             root = xmldoc.ChildNodes.Item(i)

@@ -1,0 +1,1 @@
+<%@ WebHandler Language="vb" CodeBehind="mb_login.ashx.vb" Class="zenravo.mb_login" %>
