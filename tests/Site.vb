@@ -1,0 +1,52 @@
+Imports System.Net
+Imports System.Net.Http
+Imports System.Text.RegularExpressions
+
+''' <summary>
+''' One visitor of a site started by scripts/start-site: keeps its cookies (the session) between
+''' requests, the way a browser does.
+''' </summary>
+Public Class Site
+    Public ReadOnly BaseUrl As String
+    Private ReadOnly m_client As HttpClient
+
+    Public Sub New(ByVal port As Integer)
+        BaseUrl = "http://127.0.0.1:" & port & "/"
+        m_client = New HttpClient(New HttpClientHandler With {.CookieContainer = New CookieContainer, .AllowAutoRedirect = False})
+    End Sub
+
+    Public Shared Function Zenravo() As Site
+        Return New Site(CInt(If(Environment.GetEnvironmentVariable("ZENRAVO_PORT"), "8001")))
+    End Function
+
+    Public Shared Function Talbefen() As Site
+        Return New Site(CInt(If(Environment.GetEnvironmentVariable("TALBEFEN_PORT"), "8002")))
+    End Function
+
+    ''' <summary>A name no earlier run has used.</summary>
+    Public Shared Function Unique(ByVal prefix As String) As String
+        Return prefix & DateTime.Now.ToString("HHmmssfff") & New Random().Next(100, 999)
+    End Function
+
+    Public Function Send(ByVal path As String, Optional ByVal form As IDictionary(Of String, String) = Nothing) As HttpResponseMessage
+        If form Is Nothing Then Return m_client.GetAsync(BaseUrl & path).Result
+        Return m_client.PostAsync(BaseUrl & path, New FormUrlEncodedContent(form)).Result
+    End Function
+
+    Public Function Text(ByVal path As String, Optional ByVal form As IDictionary(Of String, String) = Nothing) As String
+        Return Send(path, form).Content.ReadAsStringAsync().Result
+    End Function
+
+    ''' <summary>Posts a Web Forms page back: its hidden fields, then the given ones.</summary>
+    Public Function PostBack(ByVal path As String, ByVal fields As IDictionary(Of String, String)) As String
+        Dim page As String = Text(path)
+        Dim form As New Dictionary(Of String, String)
+        For Each m As Match In Regex.Matches(page, "<input[^>]*type=""hidden""[^>]*name=""([^""]+)""[^>]*value=""([^""]*)""")
+            form(m.Groups(1).Value) = WebUtility.HtmlDecode(m.Groups(2).Value)
+        Next
+        For Each kv In fields
+            form(kv.Key) = kv.Value
+        Next
+        Return Text(path, form)
+    End Function
+End Class
