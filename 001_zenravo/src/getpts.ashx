@@ -1,0 +1,1 @@
+<%@ WebHandler Language="vb" CodeBehind="getpts.ashx.vb" Class="zenravo.getpts" %>

@@ -1,0 +1,1 @@
+<%@ WebHandler Language="vb" CodeBehind="gpsadd.ashx.vb" Class="zenravo.gpsadd" %>

@@ -1,0 +1,1 @@
+<%@ WebHandler Language="vb" CodeBehind="gpsico.ashx.vb" Class="zenravo.gpsico" %>

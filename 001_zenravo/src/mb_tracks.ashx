@@ -1,0 +1,1 @@
+<%@ WebHandler Language="vb" CodeBehind="mb_tracks.ashx.vb" Class="zenravo.mb_tracks" %>
