@@ -98,7 +98,7 @@ Public Class index
                     lb_info.Text = "未找到此手机号的任何记录!"
                     lb_gids.Text = ""
                 End If
-                cmd.CommandText = "SELECT [users].user, [users].name, [users].l_date FROM shares,users WHERE shares.from=? and shares.to=users.id;"
+                cmd.CommandText = "SELECT [users].user, [users].name, [users].l_date FROM shares,users WHERE shares.to=? and shares.from=users.id;"
                 cmd.Parameters.Clear()
                 cmd.Parameters.Add(New OleDbParameter("@P1", the_user_id))
                 Dim mydb As New inc_map_dbconn(Context)
