@@ -145,6 +145,14 @@ Namespace Global.System.Data.OleDb
             End Get
         End Property
 
+        ' Mono's late binder sees the base class's Parameters too and then will not index the result:
+        ' cmd.Parameters("@P1") on an Object finds its parameter here.
+        Public Shadows ReadOnly Property Parameters(ByVal name As String) As OleDbParameter
+            Get
+                Return m_params(name)
+            End Get
+        End Property
+
         Protected Overrides ReadOnly Property DbParameterCollection As DbParameterCollection
             Get
                 Return m_params

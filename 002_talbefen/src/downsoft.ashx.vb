@@ -105,7 +105,7 @@ Public Class startdown
     Function GetBaseDir(ByVal apath)
         dim currentPath,conns
         Dim setfso
-        setfso=m_page.Server.CreateObject("Scripting.FileSystemObject")
+        setfso=CreateObject("Scripting.FileSystemObject")
         currentPath = setfso.OpenTextFile(apath, 1, True)
         GetBaseDir = ""
         Do While Not currentPath.AtEndOfStream
@@ -194,7 +194,7 @@ Public Class startdown
             downurl = "/software/" & m_dir & "/d84kg8dg3/h4dy-87tk-9itu-jgfi/" & fname
 
             Dim Fso As Object
-            Fso = m_page.Server.CreateObject("Scripting.FileSystemObject")
+            Fso = CreateObject("Scripting.FileSystemObject")
             If Not Fso.FileExists(m_page.Server.MapPath(downurl)) Then
                 m_page.Response.Write("<b>文件未找到</b><br>")
             End If

@@ -178,7 +178,7 @@ Public Class pub_fun
 
  Function Send_Mail(ByVal cc As HttpContext, ByVal MailTo As String, ByVal Subject As String, ByVal Message As String, ByRef logs As String)
   Dim JMail
-  JMail = cc.Server.CreateObject("JMail.Message")
+  JMail = CreateObject("JMail.Message")
   JMail.silent = True
   JMail.Logging = True
   JMail.Charset = "gb2312"          '邮件采用字符集

@@ -57,6 +57,7 @@ Public Class softauth1
             End If
         End If
         If InStr(key, "|", CompareMethod.Text) > 0 Then
+            Err.Clear() ' Err may still hold an error an earlier request left on this thread.
             abc = Split(key, "|")
             Me.key = abc(0)
             Me.username = abc(1)

@@ -1,0 +1,1 @@
+App_Data/talbefen.db.schema.sql

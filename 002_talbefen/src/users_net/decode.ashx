@@ -1,0 +1,1 @@
+<%@ WebHandler Language="vb" CodeBehind="../decode.ashx.vb" Class="talbefen.decode" %>

@@ -1,0 +1,1 @@
+<%@ WebHandler Language="vb" CodeBehind="../extcode.ashx.vb" Class="talbefen.extcode" %>

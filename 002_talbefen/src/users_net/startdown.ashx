@@ -1,0 +1,1 @@
+<%@ WebHandler Language="vb" CodeBehind="../downsoft.ashx.vb" Class="talbefen.startdown" %>
