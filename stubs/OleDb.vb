@@ -491,6 +491,18 @@ Namespace Global.System.Data.OleDb
     End Class
 
     ''' <summary>
+    ''' What a site's asp:SqlDataSource is (web.config's tagMapping): Mono's DbProviderFactories keeps
+    ''' the invariant System.Data.OleDb on its own OleDb whatever web.config adds, so the factory is given here.
+    ''' </summary>
+    Public Class OleDbDataSource
+        Inherits Web.UI.WebControls.SqlDataSource
+
+        Protected Overrides Function GetDbProviderFactory() As DbProviderFactory
+            Return OleDbFactory.Instance
+        End Function
+    End Class
+
+    ''' <summary>
     ''' Rewrites what Jet and SQL Server read otherwise than SQLite; dates go in as sortable text.
     ''' </summary>
     Friend Module OleDbSql

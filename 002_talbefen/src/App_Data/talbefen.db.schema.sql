@@ -19,3 +19,9 @@ CREATE TABLE card_supmail_pcid (id INT PRIMARY KEY, reg_name NVARCHAR(50) COLLAT
 CREATE TABLE sort_lists (name VARCHAR(50) COLLATE NOCASE PRIMARY KEY, curid INT);
 INSERT INTO sort_lists (name, curid) VALUES ('reg_supmail', 1001), ('reg_supmsg', 1001), ('reg_supsch', 1001), ('reg_suppbs', 1001), ('reg_supsms', 1001), ('reg_supmaila', 1001), ('card_supmail', 1001);
 CREATE TABLE reg_softlist (id INTEGER PRIMARY KEY AUTOINCREMENT, softname VARCHAR(50) COLLATE NOCASE, softdate DATETIME, softver NVARCHAR(50), url VARCHAR(255));
+-- Administration lists (admin/v_orderlist, v_regmoney, v_logs, v_fpinfo): payments, remittances, operation log, invoices.
+-- Amounts are REAL so that SUM answers one type: v_orderlist refills one table with three sums.
+CREATE TABLE pay (id INTEGER PRIMARY KEY AUTOINCREMENT, date DATETIME, orderno VARCHAR(50), soft VARCHAR(50), amount REAL, state_code INT, state_msg NVARCHAR(100), msg NVARCHAR(255), user_num INT, pdate DATETIME, result NVARCHAR(255));
+CREATE TABLE regmoney (id INTEGER PRIMARY KEY AUTOINCREMENT, money REAL, wdate DATETIME, name NVARCHAR(50), bank NVARCHAR(50), soft VARCHAR(50), result NVARCHAR(255));
+CREATE TABLE logs (id INTEGER PRIMARY KEY AUTOINCREMENT, wdate DATETIME, reg_name NVARCHAR(50), oper VARCHAR(50), remark NVARCHAR(255));
+CREATE TABLE fp_info (id INTEGER PRIMARY KEY AUTOINCREMENT, wdate DATETIME, reg_name NVARCHAR(50), oper VARCHAR(50), fp_state INT DEFAULT 0, remark NVARCHAR(255));
