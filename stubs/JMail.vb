@@ -21,6 +21,7 @@ Namespace JMail
         Public MailServerUserName As String
         Public MailServerPassword As String
         Public Log As String = ""
+        Public ReadOnly About As String = "JMail.Message stand-in, sending through System.Net.Mail"
         Private ReadOnly m_to As New List(Of String)
 
         Public Sub AddRecipient(ByVal address As String)

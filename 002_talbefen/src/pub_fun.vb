@@ -177,6 +177,7 @@ Public Class pub_fun
 
 
  Function Send_Mail(ByVal cc As HttpContext, ByVal MailTo As String, ByVal Subject As String, ByVal Message As String, ByRef logs As String)
+  On Error Resume Next
   Dim JMail
   JMail = CreateObject("JMail.Message")
   JMail.silent = True

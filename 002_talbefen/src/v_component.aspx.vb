@@ -17,7 +17,7 @@ Public Class v_component
   ' A failed CreateObject puts its error message in the label instead of throwing.
   On Error Resume Next
   Dim JMail
-  JMail = Server.CreateObject("Jmail.Message")
+  JMail = CreateObject("Jmail.Message")
   If Err.Number <> 0 Then
    lb_jmail.Text = Err.Description
   Else
