@@ -81,6 +81,20 @@ Public Class TalbefenTests
         Return s.Text("users_net/serial_save.aspx", Form("listid", listid, "pcid", pcid, "remark", remark))
     End Function
 
+    ''' <summary>
+    ''' Finds a customer in admin/v_users_edit.aspx and posts its edit form back with every field it shows,
+    ''' the given ones (by name or title) changed.
+    ''' </summary>
+    Private Shared Sub EditCustomer(ByVal softid As Integer, ByVal name As String, ParamArray kv() As String)
+        Dim a = Admin(), change = Form(kv), f = Form("q_soft_id", CStr(softid), "m_detailsview$bt_update", "更新")
+        Dim page = a.PostBack("admin/v_users_edit.aspx", Form("q_soft_id", CStr(softid), "q_reg_name", name, "bt_query", "查找"))
+        For Each m As Match In Regex.Matches(page, "<input type=""(?:text|hidden)""[^>]*>")
+            Dim at = Function(n As String) WebUtility.HtmlDecode(Regex.Match(m.Value, " " & n & "=""([^""]*)""").Groups(1).Value)
+            f(at("name")) = If(change.ContainsKey(at("title")), change(at("title")), If(change.ContainsKey(at("name")), change(at("name")), at("value")))
+        Next
+        a.Text("admin/v_users_edit.aspx", f)
+    End Sub
+
     ' T1
     <Fact>
     Public Sub LoginFormAsksForTheExtraCodeShownAsImage()
@@ -308,5 +322,17 @@ Public Class TalbefenTests
         Assert.Contains("参数错误", s.Text("users_net/startdown.ashx?soft=other&softdate=2012/3/5&downid=1"))
         Assert.Contains("参数错误", s.Text("users_net/startdown.ashx?fname=../x&softid=1&regname=a&regcode=b"))
         Assert.Contains("软件ID不存在", s.Text("users_net/startdown.ashx?fname=x.exe&softid=9&regname=a&regcode=b"))
+    End Sub
+
+    <Fact>
+    Public Sub StoppedOrExpiredAccountsAreRefused()
+        Dim c = NewCustomer(4)
+        EditCustomer(4, c(0), "m_detailsview$o_state", "1", "备注", "欠费")
+        Assert.Contains("你的帐户已经被停用！\r\n\r\n欠费", SoftLogin(Site.Talbefen(), c(0), c(1), 4))
+        Assert.Contains("你的帐户已经被停用[Your account has been diabled]", Auth(c(0), Key(c(1), "1", 4)))
+        EditCustomer(4, c(0), "m_detailsview$o_state", "0", "到期", "2020/1/1", "机器码", "1")
+        Dim s = Customer(c, 4)
+        Assert.Contains("使用期限（2020/1/1）已到。请续费后使用！", Auth(c(0), Key(c(1), "1", 4)))
+        Assert.Contains("升级日期已过，请续费后下载！", s.Text("users_net/downsoft.aspx", Form("downserver", "", "langcode", "cn")))
     End Sub
 End Class
