@@ -335,4 +335,15 @@ Public Class TalbefenTests
         Assert.Contains("使用期限（2020/1/1）已到。请续费后使用！", Auth(c(0), Key(c(1), "1", 4)))
         Assert.Contains("升级日期已过，请续费后下载！", s.Text("users_net/downsoft.aspx", Form("downserver", "", "langcode", "cn")))
     End Sub
+
+    <Fact>
+    Public Sub UsVerAccountsGetDrawnCodesAndNeedNoMachineCode()
+        Dim c = NewCustomer(1)
+        EditCustomer(1, c(0), "m_detailsview$o_us_ver", "1")
+        Dim s = Customer(c, 1)
+        Assert.Contains("企业版用户的机器码由管理员设置。", s.Text("users_net/serial.aspx"))
+        Dim code = Regex.Match(s.PostBack("users_net/changepwd.aspx", Form("action", "save")), "color:red"">([a-z]{20})<").Groups(1).Value
+        Assert.Contains("<state>Success</state>", Auth(c(0), Key(code, "42", 1)))
+        Assert.Contains("注册码不正确", Auth(c(0), Key(c(1), "42", 1)))
+    End Sub
 End Class
