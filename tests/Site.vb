@@ -28,6 +28,27 @@ Public Class Site
         Return prefix & DateTime.Now.ToString("HHmmssfff") & New Random().Next(100, 999)
     End Function
 
+    ''' <summary>Form fields from name, value pairs.</summary>
+    Public Shared Function Form(ParamArray kv() As String) As Dictionary(Of String, String)
+        Dim d As New Dictionary(Of String, String)
+        For i As Integer = 0 To kv.Length - 1 Step 2
+            d(kv(i)) = kv(i + 1)
+        Next
+        Return d
+    End Function
+
+    ''' <summary>A date as the site writes it (zh-CN short date).</summary>
+    Public Shared Function ShortDate(ByVal t As Date) As String
+        Return t.ToString("yyyy/M/d", Globalization.CultureInfo.InvariantCulture)
+    End Function
+
+    ''' <summary>002_talbefen's administrator, logged in with the name and password admin/login.aspx's code compares with.</summary>
+    Public Shared Function TalbefenAdmin() As Site
+        Dim a = Talbefen()
+        a.PostBack("admin/login.aspx", Form("username", "admin_fenmetra", "password", "CHANGE_ME_PASSWORD", "submit", "登录"))
+        Return a
+    End Function
+
     Public Function Send(ByVal path As String, Optional ByVal form As IDictionary(Of String, String) = Nothing) As HttpResponseMessage
         If form Is Nothing Then Return m_client.GetAsync(BaseUrl & path).Result
         Return m_client.PostAsync(BaseUrl & path, New FormUrlEncodedContent(form)).Result

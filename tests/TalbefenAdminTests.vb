@@ -6,12 +6,6 @@ Imports Xunit
 
 ''' <summary>002_talbefen's administration lists and editors (T17-T28), on customers made through admin/inc_manage.aspx.</summary>
 Public Class TalbefenAdminTests
-    Private Shared Function Admin() As Site
-        Dim a = Site.Talbefen()
-        a.PostBack("admin/login.aspx", New Dictionary(Of String, String) From {{"username", "admin_fenmetra"}, {"password", "CHANGE_ME_PASSWORD"}, {"submit", "登录"}})
-        Return a
-    End Function
-
     ''' <summary>A new customer of the product with two machine codes; returns its name.</summary>
     Private Shared Function NewCustomer(ByVal a As Site, ByVal softid As Integer) As String
         Dim name = Site.Unique("a")
@@ -27,8 +21,8 @@ Public Class TalbefenAdminTests
             Dim attr = Function(n As String) WebUtility.HtmlDecode(Regex.Match(t, " " & n & "=""([^""]*)""").Groups(1).Value)
             If attr("type") = "hidden" OrElse attr("type") = "text" Then f(attr("name")) = attr("value")
         Next
-        For i As Integer = 0 To kv.Length - 1 Step 2
-            f(kv(i)) = kv(i + 1)
+        For Each kv2 In Site.Form(kv)
+            f(kv2.Key) = kv2.Value
         Next
         Return s.Text(path, f)
     End Function
@@ -43,13 +37,9 @@ Public Class TalbefenAdminTests
         Return Post(a, "admin/v_users.aspx?usertype=1", page, UserRow(page, name).Groups(2).Value, "详细")
     End Function
 
-    Private Shared Function Today() As String
-        Return Date.Today.ToString("yyyy/M/d", Globalization.CultureInfo.InvariantCulture)
-    End Function
-
     <Fact>
     Public Sub UsersListShowsDetailAndDeletesSelected()
-        Dim a = Admin(), name = NewCustomer(a, 1)
+        Dim a = Site.TalbefenAdmin(), name = NewCustomer(a, 1)
         Assert.Equal(2, Regex.Matches(Detail(a, name), "showpcids\(1,\d+\)").Count)
         Dim page = a.Text("admin/v_users.aspx?usertype=1")
         Dim done = Post(a, "admin/v_users.aspx?usertype=1", page, "selid", UserRow(page, name).Groups(1).Value, "bt_delsel", "删除所选")
@@ -59,7 +49,7 @@ Public Class TalbefenAdminTests
 
     <Fact>
     Public Sub UserEditFindsUpdatesAndRenames()
-        Dim a = Admin(), name = NewCustomer(a, 1)
+        Dim a = Site.TalbefenAdmin(), name = NewCustomer(a, 1)
         Dim found = a.PostBack("admin/v_users_edit.aspx", New Dictionary(Of String, String) From {{"q_soft_id", "1"}, {"q_reg_name", name}, {"bt_query", "查找"}})
         Dim path = "admin/v_users_edit.aspx?usertype=1&id=" & Regex.Match(found, "<td>id</td><td>(\d+)</td>").Groups(1).Value
         Post(a, path, a.Text(path), "m_detailsview$ctl01", name & "r", "m_detailsview$ctl02", "Zhang", "m_detailsview$o_reg_serial_num", "3", "m_detailsview$bt_update", "更新")
@@ -73,7 +63,7 @@ Public Class TalbefenAdminTests
 
     <Fact>
     Public Sub UserEditKeepsNameOnTakenRenameAndShowsStopped()
-        Dim a = Admin(), name = NewCustomer(a, 1), other = NewCustomer(a, 1)
+        Dim a = Site.TalbefenAdmin(), name = NewCustomer(a, 1), other = NewCustomer(a, 1)
         Dim path = "admin/v_users_edit.aspx?usertype=1&id=" & UserRow(a.Text("admin/v_users.aspx?usertype=1"), name).Groups(1).Value
         Post(a, path, a.Text(path), "m_detailsview$ctl01", other, "m_detailsview$o_state", "1", "m_detailsview$bt_update", "更新")
         Assert.Contains("value=""" & name & """ name=""m_detailsview$ctl01""", a.Text(path))
@@ -85,18 +75,17 @@ Public Class TalbefenAdminTests
 
     <Fact>
     Public Sub OrderListShowsLastWeeksIncomeStatementFor10141()
-        Dim page = Admin().Text("admin/v_orderlist.aspx?id=10141")
+        Dim page = Site.TalbefenAdmin().Text("admin/v_orderlist.aspx?id=10141")
         Dim di = CInt(Date.Today.DayOfWeek) - 1
         If di = 0 Then di = 7
         Dim start = Date.Today.AddDays(-14 - (di - 2))
-        Dim f = Function(d As Date) d.ToString("yyyy/M/d", Globalization.CultureInfo.InvariantCulture)
-        Assert.Contains("结算日期：" & f(start) & " 到 " & f(start.AddDays(7)), page)
-        Assert.DoesNotContain("结算日期", Admin().Text("admin/v_orderlist.aspx?id=777"))
+        Assert.Contains("结算日期：" & Site.ShortDate(start) & " 到 " & Site.ShortDate(start.AddDays(7)), page)
+        Assert.DoesNotContain("结算日期", Site.TalbefenAdmin().Text("admin/v_orderlist.aspx?id=777"))
     End Sub
 
     ''' <summary>Each list's delete button with a selid of no record.</summary>
     Private Shared Function DeleteNone(ByVal page As String, Optional ByVal selid As String = "2147483647") As String
-        Dim a = Admin()
+        Dim a = Site.TalbefenAdmin()
         Return Post(a, "admin/" & page, a.Text("admin/" & page), "selid", selid, "bt_delsel", "删除所选")
     End Function
 
@@ -122,7 +111,7 @@ Public Class TalbefenAdminTests
 
     <Fact>
     Public Sub SelidListsKeepOnlyIntegers()
-        Dim a = Admin(), name = NewCustomer(a, 1)
+        Dim a = Site.TalbefenAdmin(), name = NewCustomer(a, 1)
         Dim page = a.Text("admin/v_users.aspx?usertype=1")
         Dim kept = Post(a, "admin/v_users.aspx?usertype=1", page, "selid", UserRow(page, name).Groups(1).Value & ",x", "bt_delsel", "删除所选")
         Assert.True(UserRow(kept, name).Success)
@@ -135,7 +124,7 @@ Public Class TalbefenAdminTests
 
     <Fact>
     Public Sub PcidRowEdits()
-        Dim a = Admin(), name = NewCustomer(a, 1)
+        Dim a = Site.TalbefenAdmin(), name = NewCustomer(a, 1)
         Dim path = "admin/v_pcids.aspx?usertype=1&id=" & Regex.Match(Detail(a, name), "showpcids\(1,(\d+)\)").Groups(1).Value
         Post(a, path, a.Text(path), "DetailsView1$ctl01", "12345678", "DetailsView1$ctl03", "2027/6/30", "DetailsView1$ctl05", "office", "DetailsView1$bt_update", "更新")
         Dim page = a.Text(path)
@@ -147,25 +136,25 @@ Public Class TalbefenAdminTests
 
     <Fact>
     Public Sub DownloadListAddsEditsAndDeletesEntries()
-        Dim a = Admin(), path = "admin/v_download.aspx?softid=6"
+        Dim a = Site.TalbefenAdmin(), path = "admin/v_download.aspx?softid=6"
         Dim page = Post(a, path, a.Text(path), "bt_insertfile", "添加今日下载")
-        Dim id = Regex.Match(page, "<td>(\d+)</td><td>reg_supmaila</td><td>" & Today() & " 0:00:00</td><td>000000</td>").Groups(1).Value
+        Dim id = Regex.Match(page, "<td>(\d+)</td><td>reg_supmaila</td><td>" & Site.ShortDate(Date.Today) & " 0:00:00</td><td>000000</td>").Groups(1).Value
         Assert.NotEqual("", id)
         page = Post(a, path, Post(a, path, page, "__EVENTTARGET", "GridView1", "__EVENTARGUMENT", "Edit$0"), "__EVENTTARGET", "GridView1$ctl02$ctl04", "GridView1$ctl02$ctl03", "v9")
-        Assert.Contains("<td>" & id & "</td><td>reg_supmaila</td><td>" & Today() & " 0:00:00</td><td>000000</td><td>v9</td>", page)
+        Assert.Contains("<td>" & id & "</td><td>reg_supmaila</td><td>" & Site.ShortDate(Date.Today) & " 0:00:00</td><td>000000</td><td>v9</td>", page)
         Assert.DoesNotContain("<td>" & id & "</td>", Post(a, path, page, "__EVENTTARGET", "GridView1", "__EVENTARGUMENT", "Delete$0"))
     End Sub
 
     <Fact>
     Public Sub RandFileAsksTheVendorForADownloadNumber()
-        Dim a = Admin(), path = "admin/v_download.aspx?softid=6"
+        Dim a = Site.TalbefenAdmin(), path = "admin/v_download.aspx?softid=6"
         Dim page = Post(a, path, a.Text(path), "bt_insertfile", "添加今日下载")
-        Assert.Matches("m_info"">reg_supmaila " & Today() & " \d{6}<", Post(a, path, page, "GridView1$ctl02$bt_rand", "随机"))
+        Assert.Matches("m_info"">reg_supmaila " & Site.ShortDate(Date.Today) & " \d{6}<", Post(a, path, page, "GridView1$ctl02$bt_rand", "随机"))
     End Sub
 
     <Fact>
     Public Sub DbFileListsFilesAndShrinks()
-        Dim a = Admin()
+        Dim a = Site.TalbefenAdmin()
         Dim page = a.Text("admin/v_dbfile.aspx")
         Assert.Contains("talbefen.db</td>", page)
         Assert.Contains("m_info"">name:'talbefenfileid:'1filename:'", Post(a, "admin/v_dbfile.aspx", page, "bt_refresh", "收缩数据库"))
@@ -173,7 +162,7 @@ Public Class TalbefenAdminTests
 
     <Fact>
     Public Sub ComponentPageFindsTheMailComponent()
-        Assert.Contains("Jmail.Message 创建成功", Admin().Text("admin/v_component.aspx"))
+        Assert.Contains("Jmail.Message 创建成功", Site.TalbefenAdmin().Text("admin/v_component.aspx"))
     End Sub
 
     <Fact>

@@ -5,33 +5,13 @@ Imports System.Text.RegularExpressions
 Imports Xunit
 
 Public Class TalbefenTests
-    Private Shared Function Form(ParamArray kv() As String) As Dictionary(Of String, String)
-        Dim d As New Dictionary(Of String, String)
-        For i As Integer = 0 To kv.Length - 1 Step 2
-            d(kv(i)) = kv(i + 1)
-        Next
-        Return d
-    End Function
-
-    ''' <summary>A date as the site writes it (zh-CN short date).</summary>
-    Private Shared Function D(ByVal t As Date) As String
-        Return t.ToString("yyyy/M/d", Globalization.CultureInfo.InvariantCulture)
-    End Function
-
     Private Shared Function Md5(ByVal text As String) As String
         Return BitConverter.ToString(System.Security.Cryptography.MD5.Create().ComputeHash(Encoding.UTF8.GetBytes(text))).Replace("-", "")
     End Function
 
-    ''' <summary>The administrator, logged in with the name and password admin/login.aspx's code compares with.</summary>
-    Private Shared Function Admin() As Site
-        Dim a = Site.Talbefen()
-        a.PostBack("admin/login.aspx", Form("username", "admin_fenmetra", "password", "CHANGE_ME_PASSWORD", "submit", "登录"))
-        Return a
-    End Function
-
     ''' <summary>Registers a customer through admin/inc_manage.aspx; returns its name and registration code as the page shows them.</summary>
     Private Shared Function NewCustomer(ByVal softid As Integer, Optional ByVal ver As Integer = 2) As String()
-        Dim page = Admin().PostBack("admin/inc_manage.aspx", Form("softid", CStr(softid), "ver", CStr(ver), "username", Site.Unique("t"),
+        Dim page = Site.TalbefenAdmin().PostBack("admin/inc_manage.aspx", Site.Form("softid", CStr(softid), "ver", CStr(ver), "username", Site.Unique("t"),
             "email", "c@example.com", "mobile", "", "othermsg", "", "bt_order", "注册"))
         Assert.DoesNotContain("无法获取用户信息", page)
         Return New String() {Regex.Match(page, "用户名：(\w+)<").Groups(1).Value, Regex.Match(page, "注册码：(\w+)<").Groups(1).Value}
@@ -78,7 +58,7 @@ Public Class TalbefenTests
     End Function
 
     Private Shared Function SavePcid(ByVal s As Site, ByVal listid As String, ByVal pcid As String, Optional ByVal remark As String = "r") As String
-        Return s.Text("users_net/serial_save.aspx", Form("listid", listid, "pcid", pcid, "remark", remark))
+        Return s.Text("users_net/serial_save.aspx", Site.Form("listid", listid, "pcid", pcid, "remark", remark))
     End Function
 
     ''' <summary>
@@ -86,8 +66,8 @@ Public Class TalbefenTests
     ''' the given ones (by name or title) changed.
     ''' </summary>
     Private Shared Sub EditCustomer(ByVal softid As Integer, ByVal name As String, ParamArray kv() As String)
-        Dim a = Admin(), change = Form(kv), f = Form("q_soft_id", CStr(softid), "m_detailsview$bt_update", "更新")
-        Dim page = a.PostBack("admin/v_users_edit.aspx", Form("q_soft_id", CStr(softid), "q_reg_name", name, "bt_query", "查找"))
+        Dim a = Site.TalbefenAdmin(), change = Site.Form(kv), f = Site.Form("q_soft_id", CStr(softid), "m_detailsview$bt_update", "更新")
+        Dim page = a.PostBack("admin/v_users_edit.aspx", Site.Form("q_soft_id", CStr(softid), "q_reg_name", name, "bt_query", "查找"))
         For Each m As Match In Regex.Matches(page, "<input type=""(?:text|hidden)""[^>]*>")
             Dim at = Function(n As String) WebUtility.HtmlDecode(Regex.Match(m.Value, " " & n & "=""([^""]*)""").Groups(1).Value)
             f(at("name")) = If(change.ContainsKey(at("title")), change(at("title")), If(change.ContainsKey(at("name")), change(at("name")), at("value")))
@@ -101,7 +81,7 @@ Public Class TalbefenTests
         Dim c = NewCustomer(1), s = Site.Talbefen()
         Dim img = s.Send("users_net/extcode.ashx")
         Assert.Equal("image/png", img.Content.Headers.ContentType.MediaType)
-        Dim page = s.PostBack("users_net/login.aspx", Form("reg_name", c(0), "reg_code", c(1), "softid", "1", "ext_code", "x"))
+        Dim page = s.PostBack("users_net/login.aspx", Site.Form("reg_name", c(0), "reg_code", c(1), "softid", "1", "ext_code", "x"))
         Assert.Contains("附加码错误！", page)
         Assert.DoesNotContain("登录成功", page)
         Assert.Contains("登录成功", SoftLogin(s, c(0).ToUpper(), c(1), 1))
@@ -123,7 +103,7 @@ Public Class TalbefenTests
     <Fact>
     Public Sub DataSavesAndShowsContactData()
         Dim s = Customer(NewCustomer(2), 2)
-        Assert.Contains("客户信息保存完毕", s.PostBack("users_net/data.aspx", Form("action", "save", "usr_name", "Li", "usr_inc", "Acme", "hideinc", "on",
+        Assert.Contains("客户信息保存完毕", s.PostBack("users_net/data.aspx", Site.Form("action", "save", "usr_name", "Li", "usr_inc", "Acme", "hideinc", "on",
             "usr_url", "u.example", "usr_telephone", "123", "usr_address", "Road 1", "usr_email", "li@example.com", "submit", "保存")))
         Dim page = s.Text("users_net/data.aspx")
         Assert.Contains("value=""li@example.com""", page)
@@ -136,7 +116,7 @@ Public Class TalbefenTests
     <Fact>
     Public Sub ChangepwdChangesTheRegistrationCode()
         Dim c = NewCustomer(3), s = Customer(c, 3)
-        Assert.Contains("新注册码保存完毕", s.PostBack("users_net/changepwd.aspx", Form("action", "save", "mimaold", c(1), "mimanew", "newcode99")))
+        Assert.Contains("新注册码保存完毕", s.PostBack("users_net/changepwd.aspx", Site.Form("action", "save", "mimaold", c(1), "mimanew", "newcode99")))
         Assert.Contains("用户名、注册码错误！", SoftLogin(Site.Talbefen(), c(0), c(1), 3))
         Assert.Contains("登录成功", SoftLogin(Site.Talbefen(), c(0), "newcode99", 3))
     End Sub
@@ -156,7 +136,7 @@ Public Class TalbefenTests
     Public Sub OldTypeSerialSavesCodesAndGetlicenseGivesActivationCode()
         Dim s = Customer(NewCustomer(4), 4)
         Assert.Contains("您还没有提交机器码!", s.Text("users_net/getlicense.aspx?idx=0"))
-        Assert.Contains("机器码1： -> 3001", s.Text("users_net/serial.aspx", Form("action", "save", "code0", "3001", "code1", "")))
+        Assert.Contains("机器码1： -> 3001", s.Text("users_net/serial.aspx", Site.Form("action", "save", "code0", "3001", "code1", "")))
         Assert.Contains("value=""3001""", s.Text("users_net/serial.aspx"))
         Dim lic = s.Text("users_net/getlicense.aspx?idx=0")
         Assert.Contains("软件授权（激活）代码", lic)
@@ -170,7 +150,7 @@ Public Class TalbefenTests
         Dim page = Customer(NewCustomer(1), 1).Text("users_net/how_use.aspx")
         Assert.Contains("注册日期", page)
         Assert.Equal(2, Regex.Matches(page, "<td>PC00\d</td>").Count)
-        Assert.Contains(D(Date.Today.AddYears(1)), page)
+        Assert.Contains(Site.ShortDate(Date.Today.AddYears(1)), page)
         Assert.Contains("使用期限", Customer(NewCustomer(5), 5).Text("users_net/how_use.aspx"))
     End Sub
 
@@ -179,9 +159,9 @@ Public Class TalbefenTests
     Public Sub DowsoftOffersDownloadsThatStartdownRedirects()
         Dim c = NewCustomer(4), s = Customer(c, 4)
         Dim page = s.Text("users_net/dowsoft.aspx")
-        Assert.Contains(D(Date.Today.AddYears(1)) & "</font></b> 之前发布的软件", page)
+        Assert.Contains(Site.ShortDate(Date.Today.AddYears(1)) & "</font></b> 之前发布的软件", page)
         Assert.Contains("action=""downsoft.aspx""", page)
-        Dim go = Location(s.Send("users_net/downsoft.aspx", Form("downserver", "", "langcode", "en")))
+        Dim go = Location(s.Send("users_net/downsoft.aspx", Site.Form("downserver", "", "langcode", "en")))
         Assert.StartsWith("/users_net/startdown.ashx?softid=4&fname=suppbs_ep.exe&regname=" & c(0), go)
         Assert.EndsWith("/software/files/d84kg8dg3/h4dy-87tk-9itu-jgfi/suppbs_ep.exe", Location(s.Send(go.Substring(1))))
         Dim code = Regex.Match(go, "regcode=(\w+)").Groups(1).Value
@@ -215,8 +195,8 @@ Public Class TalbefenTests
     Public Sub AdminLoginOpensManage()
         Dim a = Site.Talbefen()
         Assert.Equal("/admin/login.aspx", Location(a.Send("admin/manage.aspx")))
-        Assert.Contains("登录失败，用户名、密码错误！", a.PostBack("admin/login.aspx", Form("username", "admin_fenmetra", "password", "x", "submit", "登录")))
-        a = Admin()
+        Assert.Contains("登录失败，用户名、密码错误！", a.PostBack("admin/login.aspx", Site.Form("username", "admin_fenmetra", "password", "x", "submit", "登录")))
+        a = Site.TalbefenAdmin()
         Assert.Contains("inc_manage.aspx", a.Text("admin/manage.aspx"))
         a.Text("admin/login.aspx?command=logout")
         Assert.Equal("/admin/login.aspx", Location(a.Send("admin/inc_manage.aspx")))
@@ -225,8 +205,8 @@ Public Class TalbefenTests
     ' T16
     <Fact>
     Public Sub IncManageRegistersCustomerAndMailsTheCode()
-        Dim a = Admin(), u = Site.Unique("t")
-        Dim f = Form("softid", "2", "ver", "1", "username", u, "email", "n@example.com", "mobile", "", "othermsg", "", "bt_order", "注册")
+        Dim a = Site.TalbefenAdmin(), u = Site.Unique("t")
+        Dim f = Site.Form("softid", "2", "ver", "1", "username", u, "email", "n@example.com", "mobile", "", "othermsg", "", "bt_order", "注册")
         Dim page = a.PostBack("admin/inc_manage.aspx", f)
         Assert.Contains("发送邮件到 n@example.com ...OK", page)
         Assert.Matches("注册码：[a-z]{20}<", page)
@@ -245,14 +225,14 @@ Public Class TalbefenTests
             Assert.Contains("卡号或密码错误！", SoftLogin(Site.Talbefen(), c(0), "wrongcode", 1))
             Dim s = Customer(c, 1)
             Assert.Contains(If(t.id = 7, "新星邮件速递专家-月卡", "新星邮件速递专家-年卡"), s.Text("users_net/menu_top.aspx"))
-            Assert.Contains(D(Date.Today.AddDays(t.days)), s.Text("users_net/how_use.aspx"))
+            Assert.Contains(Site.ShortDate(Date.Today.AddDays(t.days)), s.Text("users_net/how_use.aspx"))
         Next
     End Sub
 
     <Fact>
     Public Sub CardLicenceChecksItsMachineCodes()
         Dim c = NewCustomer(7), s = Customer(c, 1)
-        s.Text("users_net/serial.aspx", Form("action", "save", "code0", "8080", "code1", ""))
+        s.Text("users_net/serial.aspx", Site.Form("action", "save", "code0", "8080", "code1", ""))
         Assert.Contains("机器码未注册", Auth(c(0), Key(c(1), "9090", 1)))
         Assert.Contains("<state>Success</state>", Auth(c(0), Key(c(1), "8080", 1)))
         Assert.Contains("<state>Success</state>", Auth(c(0), Key(c(1), "8080", 1)))
@@ -265,7 +245,7 @@ Public Class TalbefenTests
         Assert.Contains("无此用户nobody", Auth("nobody", Key(c(1), "6160", 1)))
         Assert.Contains("注册码不正确", Auth(c(0), Key("wrongcode", "6160", 1)))
         Assert.Contains("机器码未注册，请先到网站登录客户中心注册此机器码：6161。", Auth(c(0), Key(c(1), "6161", 1)))
-        Assert.Contains("您不能使用此版本软件，您只能使用" & D(Date.Today.AddYears(1)) & "之前的版本", Auth(c(0), Key(c(1), "6160", 1, Date.Today.AddYears(2))))
+        Assert.Contains("您不能使用此版本软件，您只能使用" & Site.ShortDate(Date.Today.AddYears(1)) & "之前的版本", Auth(c(0), Key(c(1), "6160", 1, Date.Today.AddYears(2))))
         Assert.Contains("参数错误1[Invalid parameter]", Auth(c(0), "abc"))
         Assert.Contains("参数错误3[Invalid parameter]9", Auth(c(0), Key(c(1), "6160", 9)))
         Assert.Contains("The register name is empty", Auth("", Key(c(1), "6160", 1)))
@@ -290,24 +270,24 @@ Public Class TalbefenTests
     <Fact>
     Public Sub OldTypeCodesChangeOncePerDayOfUse()
         Dim c = NewCustomer(4), s = Customer(c, 4)
-        Assert.Contains("机器码1填写错误", s.Text("users_net/serial.aspx", Form("action", "save", "code0", "1x", "code1", "")))
-        Assert.Contains("机器码1： -> 4001", s.Text("users_net/serial.aspx", Form("action", "save", "code0", "4001", "code1", "")))
-        Assert.Contains("机器码1：4001 -> 4002", s.Text("users_net/serial.aspx", Form("action", "save", "code0", "4002", "code1", "")))
+        Assert.Contains("机器码1填写错误", s.Text("users_net/serial.aspx", Site.Form("action", "save", "code0", "1x", "code1", "")))
+        Assert.Contains("机器码1： -> 4001", s.Text("users_net/serial.aspx", Site.Form("action", "save", "code0", "4001", "code1", "")))
+        Assert.Contains("机器码1：4001 -> 4002", s.Text("users_net/serial.aspx", Site.Form("action", "save", "code0", "4002", "code1", "")))
         Assert.Contains("<state>Success</state>", Auth(c(0), Key(c(1), "4002", 4)))
-        Dim page = s.Text("users_net/serial.aspx", Form("action", "save", "code0", "4003", "code1", "4004"))
+        Dim page = s.Text("users_net/serial.aspx", Site.Form("action", "save", "code0", "4003", "code1", "4004"))
         Assert.Contains("由于今天已经提交过机器码，所以不能修改机器码", page)
         Assert.Contains("4002,4004", page)
         Dim fixedpc = Customer(NewCustomer(5), 5)
-        fixedpc.Text("users_net/serial.aspx", Form("action", "save", "code0", "4005", "code1", ""))
-        Assert.Contains("此软件为固定电脑，不能修改机器码", fixedpc.Text("users_net/serial.aspx", Form("action", "save", "code0", "4006", "code1", "")))
+        fixedpc.Text("users_net/serial.aspx", Site.Form("action", "save", "code0", "4005", "code1", ""))
+        Assert.Contains("此软件为固定电脑，不能修改机器码", fixedpc.Text("users_net/serial.aspx", Site.Form("action", "save", "code0", "4006", "code1", "")))
     End Sub
 
     <Fact>
     Public Sub ChangepwdChecksTheCodes()
         Dim c = NewCustomer(6), s = Customer(c, 6)
-        Assert.Contains("请输入原注册码和新注册码！", s.PostBack("users_net/changepwd.aspx", Form("action", "save", "mimaold", "", "mimanew", "")))
-        Assert.Contains("原注册码输入不正确！", s.PostBack("users_net/changepwd.aspx", Form("action", "save", "mimaold", "bad", "mimanew", "newcode99")))
-        Assert.Contains("新注册码的长度小于8", s.PostBack("users_net/changepwd.aspx", Form("action", "save", "mimaold", c(1), "mimanew", "short")))
+        Assert.Contains("请输入原注册码和新注册码！", s.PostBack("users_net/changepwd.aspx", Site.Form("action", "save", "mimaold", "", "mimanew", "")))
+        Assert.Contains("原注册码输入不正确！", s.PostBack("users_net/changepwd.aspx", Site.Form("action", "save", "mimaold", "bad", "mimanew", "newcode99")))
+        Assert.Contains("新注册码的长度小于8", s.PostBack("users_net/changepwd.aspx", Site.Form("action", "save", "mimaold", c(1), "mimanew", "short")))
         Assert.Contains("登录成功", SoftLogin(Site.Talbefen(), c(0), c(1), 6))
     End Sub
 
@@ -317,7 +297,7 @@ Public Class TalbefenTests
         For Each p In {"menu_left", "data", "changepwd", "serial", "how_use", "dowsoft", "downsoft"}
             Assert.Contains("登录时间太长，请重新登录", s.Text("users_net/" & p & ".aspx"))
         Next
-        Assert.Contains("登录时间太长，请重新登录", s.Text("users_net/serial_save.aspx", Form("listid", "1", "pcid", "1", "remark", "")))
+        Assert.Contains("登录时间太长，请重新登录", s.Text("users_net/serial_save.aspx", Site.Form("listid", "1", "pcid", "1", "remark", "")))
         Assert.Contains("身份验证失败", s.Text("users_net/startdown.ashx?soft=reg_supmail&softdate=2012/3/5&downid=1&_name=nobody&_code=x"))
         Assert.Contains("参数错误", s.Text("users_net/startdown.ashx?soft=other&softdate=2012/3/5&downid=1"))
         Assert.Contains("参数错误", s.Text("users_net/startdown.ashx?fname=../x&softid=1&regname=a&regcode=b"))
@@ -333,7 +313,7 @@ Public Class TalbefenTests
         EditCustomer(4, c(0), "m_detailsview$o_state", "0", "到期", "2020/1/1", "机器码", "1")
         Dim s = Customer(c, 4)
         Assert.Contains("使用期限（2020/1/1）已到。请续费后使用！", Auth(c(0), Key(c(1), "1", 4)))
-        Assert.Contains("升级日期已过，请续费后下载！", s.Text("users_net/downsoft.aspx", Form("downserver", "", "langcode", "cn")))
+        Assert.Contains("升级日期已过，请续费后下载！", s.Text("users_net/downsoft.aspx", Site.Form("downserver", "", "langcode", "cn")))
     End Sub
 
     <Fact>
@@ -342,7 +322,7 @@ Public Class TalbefenTests
         EditCustomer(1, c(0), "m_detailsview$o_us_ver", "1")
         Dim s = Customer(c, 1)
         Assert.Contains("企业版用户的机器码由管理员设置。", s.Text("users_net/serial.aspx"))
-        Dim code = Regex.Match(s.PostBack("users_net/changepwd.aspx", Form("action", "save")), "color:red"">([a-z]{20})<").Groups(1).Value
+        Dim code = Regex.Match(s.PostBack("users_net/changepwd.aspx", Site.Form("action", "save")), "color:red"">([a-z]{20})<").Groups(1).Value
         Assert.Contains("<state>Success</state>", Auth(c(0), Key(code, "42", 1)))
         Assert.Contains("注册码不正确", Auth(c(0), Key(c(1), "42", 1)))
     End Sub
