@@ -508,13 +508,17 @@ Namespace Global.System.Data.OleDb
     Friend Module OleDbSql
         Private Const DateText As String = "\d{1,4}[-/.]\d{1,2}[-/.]\d{1,4}(?:\s+\d{1,2}:\d{1,2}(?::\d{1,2})?(?:\s*[AaPp][Mm])?)?"
 
+        ''' <summary>Text in the site culture's short or general date form (as the sites write and post dates) becomes sortable text; any other text stays as given.</summary>
         Function SortableDate(ByVal text As String) As String
-            Return Date.Parse(text, CultureInfo.CurrentCulture).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
+            Dim format As DateTimeFormatInfo = CultureInfo.CurrentCulture.DateTimeFormat
+            Dim value As Date
+            If Not Date.TryParseExact(text, {format.ShortDatePattern, format.ShortDatePattern & " " & format.LongTimePattern}, format, DateTimeStyles.AllowWhiteSpaces, value) Then Return text
+            Return value.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
         End Function
 
         Function ToDb(ByVal value As Object) As Object
             If TypeOf value Is Date Then Return CDate(value).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
-            If TypeOf value Is String AndAlso Regex.IsMatch(CStr(value), "^\s*" & DateText & "\s*$") Then Return SortableDate(CStr(value))
+            If TypeOf value Is String Then Return SortableDate(CStr(value))
             If value Is Nothing Then Return DBNull.Value
             Return value
         End Function

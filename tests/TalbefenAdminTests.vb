@@ -126,10 +126,10 @@ Public Class TalbefenAdminTests
     Public Sub PcidRowEdits()
         Dim a = Site.TalbefenAdmin(), name = NewCustomer(a, 1)
         Dim path = "admin/v_pcids.aspx?usertype=1&id=" & Regex.Match(Detail(a, name), "showpcids\(1,(\d+)\)").Groups(1).Value
-        Post(a, path, a.Text(path), "DetailsView1$ctl01", "12345678", "DetailsView1$ctl03", "2027/6/30", "DetailsView1$ctl05", "office", "DetailsView1$bt_update", "更新")
+        Post(a, path, a.Text(path), "DetailsView1$ctl01", "10.20.30", "DetailsView1$ctl03", "2027/6/30", "DetailsView1$ctl05", "office", "DetailsView1$bt_update", "更新")
         Dim page = a.Text(path)
         Assert.Contains("<td>" & name & "</td>", page)
-        Assert.Contains("value=""12345678"" name=""DetailsView1$ctl01""", page)
+        Assert.Contains("value=""10.20.30"" name=""DetailsView1$ctl01""", page)
         Assert.Contains("value=""2027/6/30 0:00:00"" name=""DetailsView1$ctl03""", page)
         Assert.Contains("value=""office"" name=""DetailsView1$ctl05""", page)
     End Sub
@@ -140,8 +140,8 @@ Public Class TalbefenAdminTests
         Dim page = Post(a, path, a.Text(path), "bt_insertfile", "添加今日下载")
         Dim id = Regex.Match(page, "<td>(\d+)</td><td>reg_supmaila</td><td>" & Site.ShortDate(Date.Today) & " 0:00:00</td><td>000000</td>").Groups(1).Value
         Assert.NotEqual("", id)
-        page = Post(a, path, Post(a, path, page, "__EVENTTARGET", "GridView1", "__EVENTARGUMENT", "Edit$0"), "__EVENTTARGET", "GridView1$ctl02$ctl04", "GridView1$ctl02$ctl03", "v9")
-        Assert.Contains("<td>" & id & "</td><td>reg_supmaila</td><td>" & Site.ShortDate(Date.Today) & " 0:00:00</td><td>000000</td><td>v9</td>", page)
+        page = Post(a, path, Post(a, path, page, "__EVENTTARGET", "GridView1", "__EVENTARGUMENT", "Edit$0"), "__EVENTTARGET", "GridView1$ctl02$ctl04", "GridView1$ctl02$ctl03", "3.1.2")
+        Assert.Contains("<td>" & id & "</td><td>reg_supmaila</td><td>" & Site.ShortDate(Date.Today) & " 0:00:00</td><td>000000</td><td>3.1.2</td>", page)
         Assert.DoesNotContain("<td>" & id & "</td>", Post(a, path, page, "__EVENTTARGET", "GridView1", "__EVENTARGUMENT", "Delete$0"))
     End Sub
 

@@ -3,10 +3,10 @@ Imports System.Globalization
 Imports Xunit
 
 Public Class ZenravoTests
-    ''' <summary>Registers a new user (password "pw") through mb_reg.aspx.</summary>
+    ''' <summary>Registers a new user (password "pw", a name shaped like a date) through mb_reg.aspx.</summary>
     Private Shared Function NewUser(ByVal s As Site) As String
         Dim u As String = Site.Unique("z")
-        Assert.Contains("账号注册成功!", s.Text("mb_reg.aspx?username=" & u & "&password=pw&name=N" & u))
+        Assert.Contains("账号注册成功!", s.Text("mb_reg.aspx?username=" & u & "&password=pw&name=2024.5.6"))
         Return u
     End Function
 
@@ -35,10 +35,11 @@ Public Class ZenravoTests
 
     <Fact>
     Public Sub MobileLoginAnswersStatusLines()
-        Dim s = Site.Zenravo()
+        Dim s = Site.Zenravo(), u = Site.Unique("z")
+        Assert.Contains("账号注册成功!", s.Text("mb_reg.aspx?username=" & u & "&password=13-13-13&name=N"))
         Assert.Contains("""status_code"" = ""300""", s.Text("mb_login.ashx"))
         Assert.Contains("""status_code"" = ""301""", s.Text("mb_login.ashx?user=nobody&pass=x"))
-        Assert.Contains("""status_code"" = ""200""", s.Text("mb_login.ashx?user=" & NewUser(s) & "&pass=pw"))
+        Assert.Contains("""status_code"" = ""200""", s.Text("mb_login.ashx?user=" & u & "&pass=13-13-13"))
     End Sub
 
     <Fact>
@@ -88,7 +89,7 @@ Public Class ZenravoTests
 
     <Fact>
     Public Sub GpsAddKeepsPositionAndTrackPoints()
-        Dim s = Site.Zenravo(), u = NewUser(s), gid = Site.Unique("")
+        Dim s = Site.Zenravo(), u = NewUser(s), gid = "2023-11-1412"
         Dim q = "gpsadd.ashx?user=" & u & "&pass=pw&x=31.2&y=121.5&speed=3&course=0&tm=1700000000&type="
         Assert.Equal("Success", s.Text(q & "1&gid=" & gid))
         Assert.StartsWith(u & "|31.2|121.5|", s.Text("mb_getshare.ashx?oper=oper_sharelistdata&user=" & u & "&pass=pw"))
@@ -123,8 +124,8 @@ Public Class ZenravoTests
         Dim q = "mb_getshare.ashx?user=" & a & "&pass=pw&oper="
         s.Text("gpsadd.ashx?type=1&user=" & a & "&pass=pw&x=31.2&y=121.5&speed=3&course=0")
         Dim added = s.Text(q & "oper_addashare&target=" & b)
-        Assert.Matches("^Success\r\n\d+\|" & b & "\|N" & b & "$", added)
-        Assert.Matches("^\d+\|" & b & "\|N" & b & "\r\n$", s.Text(q & "oper_sharelist"))
+        Assert.Matches("^Success\r\n\d+\|" & b & "\|2024\.5\.6$", added)
+        Assert.Matches("^\d+\|" & b & "\|2024\.5\.6\r\n$", s.Text(q & "oper_sharelist"))
         Assert.Contains(vbCrLf & a & "|31.2|121.5|", s.Text("mb_getshare.ashx?oper=oper_sharelistdata&user=" & b & "&pass=pw"))
         Dim bid = s.Text(q & "oper_sharelist").Split("|"c)(0)
         Assert.Equal("Success", s.Text(q & "oper_delashare&target=" & bid))
