@@ -4,6 +4,7 @@ Imports System.Text
 Imports System.Text.RegularExpressions
 Imports Xunit
 
+<Collection("talbefen")>
 Public Class TalbefenTests
     Private Shared Function Md5(ByVal text As String) As String
         Return BitConverter.ToString(System.Security.Cryptography.MD5.Create().ComputeHash(Encoding.UTF8.GetBytes(text))).Replace("-", "")
