@@ -508,11 +508,10 @@ Namespace Global.System.Data.OleDb
     Friend Module OleDbSql
         Private Const DateText As String = "\d{1,4}[-/.]\d{1,2}[-/.]\d{1,4}(?:\s+\d{1,2}:\d{1,2}(?::\d{1,2})?(?:\s*[AaPp][Mm])?)?"
 
-        ''' <summary>Text in the site culture's short or general date form (as the sites write and post dates) becomes sortable text; any other text stays as given.</summary>
+        ''' <summary>Text that is a four-digit year, month and day (by - or /, with or without a time) and a date in the site culture becomes sortable text; any other text stays as given.</summary>
         Function SortableDate(ByVal text As String) As String
-            Dim format As DateTimeFormatInfo = CultureInfo.CurrentCulture.DateTimeFormat
             Dim value As Date
-            If Not Date.TryParseExact(text, {format.ShortDatePattern, format.ShortDatePattern & " " & format.LongTimePattern}, format, DateTimeStyles.AllowWhiteSpaces, value) Then Return text
+            If Not Regex.IsMatch(text, "^\s*\d{4}([-/])\d{1,2}\1\d{1,2}(\s+\d{1,2}:\d{2}(:\d{2})?)?\s*$") OrElse Not Date.TryParse(text, CultureInfo.CurrentCulture, DateTimeStyles.AllowWhiteSpaces, value) Then Return text
             Return value.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
         End Function
 

@@ -127,7 +127,7 @@ Public Class TalbefenAdminTests
     Public Sub PcidRowEdits()
         Dim a = Site.TalbefenAdmin(), name = NewCustomer(a, 1)
         Dim path = "admin/v_pcids.aspx?usertype=1&id=" & Regex.Match(Detail(a, name), "showpcids\(1,(\d+)\)").Groups(1).Value
-        Post(a, path, a.Text(path), "DetailsView1$ctl01", "10.20.30", "DetailsView1$ctl03", "2027/6/30", "DetailsView1$ctl05", "office", "DetailsView1$bt_update", "更新")
+        Post(a, path, a.Text(path), "DetailsView1$ctl01", "10.20.30", "DetailsView1$ctl03", "2027-6-30", "DetailsView1$ctl05", "office", "DetailsView1$bt_update", "更新")
         Dim page = a.Text(path)
         Assert.Contains("<td>" & name & "</td>", page)
         Assert.Contains("value=""10.20.30"" name=""DetailsView1$ctl01""", page)

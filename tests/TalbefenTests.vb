@@ -311,7 +311,7 @@ Public Class TalbefenTests
         EditCustomer(4, c(0), "m_detailsview$o_state", "1", "备注", "欠费")
         Assert.Contains("你的帐户已经被停用！\r\n\r\n欠费", SoftLogin(Site.Talbefen(), c(0), c(1), 4))
         Assert.Contains("你的帐户已经被停用[Your account has been diabled]", Auth(c(0), Key(c(1), "1", 4)))
-        EditCustomer(4, c(0), "m_detailsview$o_state", "0", "到期", "2020/1/1", "机器码", "1")
+        EditCustomer(4, c(0), "m_detailsview$o_state", "0", "到期", "2020-1-1", "机器码", "1")
         Dim s = Customer(c, 4)
         Assert.Contains("使用期限（2020/1/1）已到。请续费后使用！", Auth(c(0), Key(c(1), "1", 4)))
         Assert.Contains("升级日期已过，请续费后下载！", s.Text("users_net/downsoft.aspx", Site.Form("downserver", "", "langcode", "cn")))
