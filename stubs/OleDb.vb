@@ -525,7 +525,6 @@ Namespace Global.System.Data.OleDb
         Function Translate(ByVal sql As String) As String
             sql = Regex.Replace(sql, "^\s*DELETE\s+(?!FROM\b)", "DELETE FROM ", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "(?<=\.)(from|to)\b", "[$1]", RegexOptions.IgnoreCase)
-            sql = Regex.Replace(sql, "(?<![\[\w.])(from|to)(?=\s*=)", "[$1]", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "#(" & DateText & ")#", Function(m) "'" & SortableDate(m.Groups(1).Value) & "'")
             sql = Regex.Replace(sql, "'(" & DateText & ")'", Function(m) "'" & SortableDate(m.Groups(1).Value) & "'")
             Dim top As Match = Regex.Match(sql, "\bSELECT\s+TOP\s+(\d+)\s+", RegexOptions.IgnoreCase)

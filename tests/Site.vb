@@ -1,6 +1,7 @@
 Imports System.Net
 Imports System.Net.Http
 Imports System.Text.RegularExpressions
+Imports Mono.Data.Sqlite
 
 ''' <summary>
 ''' One visitor of a site started by scripts/start-site: keeps its cookies (the session) between
@@ -8,11 +9,12 @@ Imports System.Text.RegularExpressions
 ''' </summary>
 Public Class Site
     Public ReadOnly BaseUrl As String
+    Private ReadOnly m_cookies As New CookieContainer
     Private ReadOnly m_client As HttpClient
 
     Public Sub New(ByVal port As Integer)
         BaseUrl = "http://127.0.0.1:" & port & "/"
-        m_client = New HttpClient(New HttpClientHandler With {.CookieContainer = New CookieContainer, .AllowAutoRedirect = False})
+        m_client = New HttpClient(New HttpClientHandler With {.CookieContainer = m_cookies, .AllowAutoRedirect = False})
     End Sub
 
     Public Shared Function Zenravo() As Site
@@ -42,12 +44,29 @@ Public Class Site
         Return t.ToString("yyyy/M/d", Globalization.CultureInfo.InvariantCulture)
     End Function
 
-    ''' <summary>002_talbefen's administrator, logged in with the name and password admin/login.aspx's code compares with.</summary>
+    ''' <summary>002_talbefen's administrator, logged in with the name and password of web.config's appSettings.</summary>
     Public Shared Function TalbefenAdmin() As Site
         Dim a = Talbefen()
         a.PostBack("admin/login.aspx", Form("username", "admin_fenmetra", "password", "CHANGE_ME_PASSWORD", "submit", "登录"))
         Return a
     End Function
+
+    ''' <summary>Runs SQL with ? values on a database file of the repository (the SQLite file a site reads) and returns the first value it gives.</summary>
+    Public Shared Function Db(ByVal file As String, ByVal sql As String, ParamArray values() As Object) As Object
+        Using c As New SqliteConnection("Data Source=" & IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", file))
+            c.Open()
+            Dim cmd As New SqliteCommand(sql, c)
+            For Each v In values
+                cmd.Parameters.Add(New SqliteParameter With {.Value = v})
+            Next
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
+
+    ''' <summary>Sends the next requests without the named cookie, as a browser does once it has lost it.</summary>
+    Public Sub DropCookie(ByVal name As String)
+        m_cookies.GetCookies(New Uri(BaseUrl))(name).Expired = True
+    End Sub
 
     Public Function Send(ByVal path As String, Optional ByVal form As IDictionary(Of String, String) = Nothing) As HttpResponseMessage
         If form Is Nothing Then Return m_client.GetAsync(BaseUrl & path).Result

@@ -10,7 +10,7 @@ Public Class ZenravoTests
         Return u
     End Function
 
-    ''' <summary>Uploads n track points through gpsadd.ashx, 0.005 degrees of latitude (0.556 km) and sec seconds apart.</summary>
+    ''' <summary>Uploads n track points through gpsadd.ashx, 0.005 degrees of latitude (0.557 km) and sec seconds apart.</summary>
     Private Shared Function AddTrack(ByVal s As Site, ByVal u As String, ByVal n As Integer, Optional ByVal sec As Integer = 600, Optional ByVal mobile As String = "") As String
         Dim gid As String = Site.Unique("")
         For i As Integer = 0 To n - 1
@@ -31,6 +31,10 @@ Public Class ZenravoTests
         Dim f As New Dictionary(Of String, String) From {{"username", u}, {"password", "pw"}, {"repassword", "pw"}, {"name", "N"}, {"submit", "注册"}}
         Assert.Contains("账号注册成功!", s.PostBack("mb_reg.aspx", f))
         Assert.Contains("用户名已存在!", s.PostBack("mb_reg.aspx", f))
+        ' users.pass keeps a salted hash of the password (32 characters), never the password itself.
+        Dim stored = CStr(Site.Db("001_zenravo/src/data/gpsinfo.mdb", "SELECT pass FROM users WHERE user=?", u))
+        Assert.NotEqual("pw", stored)
+        Assert.Equal(32, stored.Length)
     End Sub
 
     <Fact>
@@ -73,8 +77,8 @@ Public Class ZenravoTests
         Assert.Contains("登录超时！", s.Text("map.aspx?command=showguiji&gids=" & gid))
         s.Text("index.aspx?user=" & u & "&pass=pw")
         Dim page = s.Text("map.aspx?command=showguiji&gids=" & gid)
-        Assert.Contains("[39.905,116.4,1700000600000,11,39.905,116.4,0,90]", page)
-        Assert.Contains("【" & gid & "】总距离：0 千米；耗时：0时10分；最高速度：11 km/h", page)
+        Assert.Contains("[39.905,116.4,1700000600000,11,39.905,116.4,0.557,90]", page)
+        Assert.Contains("【" & gid & "】总距离：0.557 千米；耗时：0时10分；最高速度：11 km/h", page)
         Assert.Contains("initlize();", page)
     End Sub
 
@@ -85,6 +89,8 @@ Public Class ZenravoTests
         s.Text("index.aspx?user=" & other & "&pass=pw")
         Assert.Contains("[31.2,121.5,1700000000000,3,31.2,121.5,0,180]);", s.Text("map.aspx?command=showlocation&location=" & u))
         Assert.Contains("无此用户的位置信息!", s.Text("map.aspx?command=showlocation&location=" & other))
+        s.Text("gpsadd.ashx?type=1&user=" & u & "&pass=pw&x=54.86&y=100&speed=3&course=180&tm=1700000000")
+        Assert.Contains("[54.86,100,1700000000000,3,54.86,100,0,180]);", s.Text("map.aspx?command=showlocation&location=" & u))
     End Sub
 
     <Fact>
@@ -103,7 +109,7 @@ Public Class ZenravoTests
     <Fact>
     Public Sub GetPtsListsPointsOfPhoneTrack()
         Dim s = Site.Zenravo(), m = Site.Unique("1"), gid = AddTrack(s, NewUser(s), 2, mobile:=m)
-        Assert.Equal("39.9000015258789,116.400001525879" & vbCr & "39.9049987792969,116.400001525879" & vbCr, s.Text("getpts.ashx?mobile=" & m & "&gid=" & gid))
+        Assert.Equal("39.9,116.4" & vbCr & "39.905,116.4" & vbCr, s.Text("getpts.ashx?mobile=" & m & "&gid=" & gid))
         Assert.Equal("", s.Text("getpts.ashx?mobile=123456&gid=" & gid))
     End Sub
 
@@ -114,6 +120,7 @@ Public Class ZenravoTests
         Assert.Equal("image/png", r.Content.Headers.ContentType.MediaType)
         Dim course = r.Content.ReadAsByteArrayAsync().Result
         Assert.NotEqual(course, s.Send("gpsico.ashx?type=course&course=-1").Content.ReadAsByteArrayAsync().Result)
+        Assert.Equal(s.Send("gpsico.ashx?type=course&course=-1").Content.ReadAsByteArrayAsync().Result, s.Send("gpsico.ashx?type=course&course=north").Content.ReadAsByteArrayAsync().Result)
         Dim ico = s.Send("gpsico.ashx?txt=12&speed=35&tm=2023-11-14%2022:13:20").Content.ReadAsByteArrayAsync().Result
         Assert.NotEqual(ico, s.Send("gpsico.ashx?txt=").Content.ReadAsByteArrayAsync().Result)
     End Sub
@@ -139,7 +146,7 @@ Public Class ZenravoTests
         Dim s = Site.Zenravo(), u = NewUser(s), gid = AddTrack(s, u, 2)
         Dim q = "mb_tracks.ashx?user=" & u & "&pass=pw&target=" & gid & "&oper="
         Assert.Equal(gid & vbCrLf, Tracks(s, u))
-        Assert.Equal("39.9|116.4|39.9|116.4|10|1700000000000|0" & vbCrLf & "39.905|116.4|39.905|116.4|11|1700000600000|0.56" & vbCrLf & "0.556|11|0:10:0", s.Text(q & "oper_getatrack"))
+        Assert.Equal("39.9|116.4|39.9|116.4|10|1700000000000|0" & vbCrLf & "39.905|116.4|39.905|116.4|11|1700000600000|0.56" & vbCrLf & "0.557|11|0:10:0", s.Text(q & "oper_getatrack"))
         Assert.Equal("Success", s.Text(q & "oper_delatrack"))
         Assert.Equal("Delete failed!", s.Text(q & "oper_delatrack"))
         Assert.Equal("[nodata]" & vbCrLf, Tracks(s, u))
@@ -159,11 +166,11 @@ Public Class ZenravoTests
         Dim s = Site.Zenravo(), u = NewUser(s), gid = AddTrack(s, u, 5, 1875)
         Dim lines = s.Text("mb_tracks.ashx?oper=oper_getatrack&user=" & u & "&pass=pw&target=" & gid).Split({vbCrLf}, StringSplitOptions.None)
         Assert.Equal({7, 4, 7, 4, 7}, Array.ConvertAll(lines.Take(5).ToArray(), Function(l) l.Split("|"c).Length))
-        Assert.Equal("2.226|14|2:5:0", lines(5))
+        Assert.Equal("2.228|14|2:5:0", lines(5))
         s.Text("index.aspx?user=" & u & "&pass=pw")
         Dim page = s.Text("map.aspx?command=showguiji&gids=" & gid)
-        Assert.Contains("[39.905,116.4,0,0,39.905,116.4,0.556,90]", page)
-        Assert.Contains("[39.91,116.4,1700003750000,12,39.91,116.4,1.113,90]", page)
+        Assert.Contains("[39.905,116.4,0,0,39.905,116.4,0.557,90]", page)
+        Assert.Contains("[39.91,116.4,1700003750000,12,39.91,116.4,1.114,90]", page)
         Assert.Contains("耗时：2时5分；最高速度：14 km/h", page)
     End Sub
 
@@ -184,5 +191,17 @@ Public Class ZenravoTests
         Assert.Contains("showlocation('" & a & "')", s.Text("index.aspx"))
         s.Text("index.aspx?user=" & a & "&pass=pw")
         Assert.DoesNotContain("showlocation('" & b & "')", s.Text("index.aspx"))
+    End Sub
+
+    ' Each request reads the Mars2Wgs grid on its own, so many at once all get their positions.
+    <Fact>
+    Public Sub GridServesRequestsAtOnce()
+        Dim s = Site.Zenravo(), u = NewUser(s), http As New Net.Http.HttpClient
+        s.Text("gpsadd.ashx?type=1&user=" & u & "&pass=pw&x=31.2&y=121.5&speed=3&course=0")
+        Net.ServicePointManager.DefaultConnectionLimit = 16
+        Dim q = s.BaseUrl & "mb_getshare.ashx?oper=oper_sharelistdata&user=" & u & "&pass=pw"
+        For Each t In Task.WhenAll(Enumerable.Range(0, 12).Select(Function(i) http.GetStringAsync(q))).Result
+            Assert.StartsWith(u & "|31.2|121.5|", t)
+        Next
     End Sub
 End Class

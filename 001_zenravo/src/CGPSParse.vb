@@ -75,7 +75,7 @@ Public Class CGPSParse
     End Function
 
     Public Sub LoadBin()
-        Dim fs As New FileStream(m_cx.Server.MapPath("data/Mars2Wgs.bin"), FileMode.Open)
+        Dim fs As New FileStream(m_cx.Server.MapPath("data/Mars2Wgs.bin"), FileMode.Open, FileAccess.Read)
         Dim size As Integer = 2376000
         Dim ByteVal() As Byte
         ReDim ByteVal(size)
@@ -117,6 +117,7 @@ Public Class CGPSParse
         End While
 
         InitTable = True
+        fs.Close()
         fs = Nothing
     End Sub
 
@@ -152,8 +153,10 @@ Public Class CGPSParse
                 Exit Sub
             End If
 
-            nI = Convert.ToInt32((x - 72.0) * 10)
-            nJ = Convert.ToInt32((y - 10.0) * 10)
+            ' The cell below and left of the point; the grid's last column and row (x 137.9, y 54.9)
+            ' are reached from the cell before them, with a weight of 1.
+            nI = Math.Min(Math.Floor((x - 72.0) * 10), 658)
+            nJ = Math.Min(Math.Floor((y - 10.0) * 10), 448)
             ave_a00 = TableX(GetID(nI, nJ))
             ave_b00 = TableY(GetID(nI, nJ))
 

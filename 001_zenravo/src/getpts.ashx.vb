@@ -31,7 +31,11 @@ Public Class getpts
 
             Dim _sqladapter As New OleDbDataAdapter(_sqlcommand)
             Dim _data As New DataSet
-            _sqladapter.Fill(_data)
+            Try
+                _sqladapter.Fill(_data)
+            Finally
+                m_conn.Close()
+            End Try
             If Not _data.Tables.Count = 0 Then
                 If _data.Tables(0).Rows.Count > 0 Then
                     For Each dr As Object In _data.Tables(0).Rows
@@ -39,8 +43,6 @@ Public Class getpts
                     Next
                 End If
             End If
-
-            m_conn.Close()
         End If
 
     End Sub

@@ -53,9 +53,9 @@ Public Class gpsadd
                 _sqlcommand.Parameters.Add(New OleDb.OleDbParameter("@P1", OleDb.OleDbType.Date))
                 _sqlcommand.Parameters("@P1").Value = dtm
                 _sqlcommand.Parameters.Add(New OleDb.OleDbParameter("@P2", OleDb.OleDbType.Double))
-                _sqlcommand.Parameters("@P2").Value = CSng(sx)
+                _sqlcommand.Parameters("@P2").Value = CDbl(sx)
                 _sqlcommand.Parameters.Add(New OleDb.OleDbParameter("@P3", OleDb.OleDbType.Double))
-                _sqlcommand.Parameters("@P3").Value = CSng(sy)
+                _sqlcommand.Parameters("@P3").Value = CDbl(sy)
                 _sqlcommand.Parameters.Add(New OleDb.OleDbParameter("@speed", sspeed))
                 _sqlcommand.Parameters.Add(New OleDb.OleDbParameter("@course", scourse))
                 _sqlcommand.Parameters.Add(New OleDb.OleDbParameter("@P4", OleDb.OleDbType.Integer))
@@ -63,6 +63,7 @@ Public Class gpsadd
                 Dim db As New inc_map_dbconn(cx)
                 Dim conn As OleDbConnection = db.GetDB(True)
                 _sqlcommand.Connection = conn
+                On Error Resume Next
                 Dim _res As Integer = _sqlcommand.ExecuteNonQuery()
                 If (_res <= 0) Then
                     m_bok = False
@@ -86,9 +87,9 @@ Public Class gpsadd
             _sqlcommand.Parameters.Add(New OleDb.OleDbParameter("@P1", OleDb.OleDbType.VarChar, 16))
             _sqlcommand.Parameters("@P1").Value = CStr(smobile)
             _sqlcommand.Parameters.Add(New OleDb.OleDbParameter("@P2", OleDb.OleDbType.Double))
-            _sqlcommand.Parameters("@P2").Value = CSng(sx)
+            _sqlcommand.Parameters("@P2").Value = CDbl(sx)
             _sqlcommand.Parameters.Add(New OleDb.OleDbParameter("@P3", OleDb.OleDbType.Double))
-            _sqlcommand.Parameters("@P3").Value = CSng(sy)
+            _sqlcommand.Parameters("@P3").Value = CDbl(sy)
             _sqlcommand.Parameters.Add(New OleDb.OleDbParameter("@P4", OleDb.OleDbType.Double))
             _sqlcommand.Parameters("@P4").Value = CSng(sspeed)
             _sqlcommand.Parameters.Add(New OleDb.OleDbParameter("@course", scourse))
@@ -97,6 +98,7 @@ Public Class gpsadd
             _sqlcommand.Parameters.Add(New OleDb.OleDbParameter("@P6", OleDb.OleDbType.Date))
             _sqlcommand.Parameters("@P6").Value = dtm
 
+            On Error Resume Next
             _sqlcommand.ExecuteNonQuery()
 
             If (Err.Number <> 0) Then

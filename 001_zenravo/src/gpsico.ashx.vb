@@ -16,7 +16,7 @@ Public Class gpsico
             bmp = Image.FromFile(context.Server.MapPath("data/gps_mark_course.png"))
             g = Graphics.FromImage(bmp)
             g.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
-            Dim scourse As Double = context.Request("course")
+            Dim scourse As Object = context.Request("course")
             If IsNumeric(scourse) Then
                 If scourse >= 0 Then
                     Dim db As inc_map = New inc_map(context)
@@ -66,7 +66,7 @@ Public Class gpsico
         If context.Request("tm") <> "" Then
             txt = context.Request("tm")
             Dim dt As DateTime = DateTime.Parse(txt)
-            txt = CStr(dt.Hour) & ":" & CStr(dt.Minute)
+            txt = CStr(dt.Hour) & ":" & dt.Minute.ToString("00")
             g1.DrawString(txt, fnt, Brushes.Blue, New Rectangle(0, 13, 50, 10), sfmt)
         End If
 
@@ -77,6 +77,8 @@ Public Class gpsico
         stream1.Close()
         g1.Dispose()
         bmp1.Dispose()
+        fnt.Dispose()
+        sfmt.Dispose()
 
     End Sub
 

@@ -34,8 +34,11 @@ Public Class inc_map_dbconn
         GetDB(True)
         cmd.Connection = m_conn
         Dim iresult As Integer
-        iresult = cmd.ExecuteNonQuery
-        m_conn.Close()
+        Try
+            iresult = cmd.ExecuteNonQuery
+        Finally
+            m_conn.Close()
+        End Try
         Return iresult
     End Function
 
@@ -44,7 +47,11 @@ Public Class inc_map_dbconn
         cmd.Connection = m_conn
         Dim da As New OleDbDataAdapter(cmd)
         Dim ds As New DataSet
-        da.Fill(ds)
+        Try
+            da.Fill(ds)
+        Finally
+            m_conn.Close()
+        End Try
 
         Dim bok As Boolean = False
         Dim irec As Integer = -1
@@ -57,7 +64,6 @@ Public Class inc_map_dbconn
         End If
 
         da = Nothing
-        m_conn.Close()
         Return bok
     End Function
 

@@ -56,8 +56,8 @@ Public Class index
             ' Only a 12-character gid is accepted, matching the VarChar(12) parameter. The user
             ' filter limits the delete to the caller's own routes.
             If cm = "delete" And Len(m_gid) = 12 Then
-                ' This stays in force for the rest of Page_Load, so later errors are skipped
-                ' silently. Err.Description below reports a failed delete.
+                ' This stays in force until the delete is done. Err.Description below reports a
+                ' failed delete.
                 On Error Resume Next
                 cmd.CommandText = "DELETE FROM gpslist WHERE ( user=? ) AND gid=?;"
                 cmd.Parameters.Clear()
@@ -67,11 +67,13 @@ Public Class index
                 cmd.Parameters("@P1").Value = the_user_id
                 cmd.Parameters.Add(New OleDbParameter("@P2", OleDbType.VarChar, 12))
                 cmd.Parameters("@P2").Value = m_gid
-                If mydbconn.ExecuteCmd(cmd) > 0 Then
+                Dim ndeleted As Integer = mydbconn.ExecuteCmd(cmd)
+                If ndeleted > 0 Then
                     lb_info.Text = "删除完毕!"
                 Else
                     lb_info.Text = "删除失败:" + Err.Description
                 End If
+                On Error GoTo 0
             End If
             ' "delete" is listed so that the route list is rebuilt right after a deletion.
             If cm = "" Or cm = "login" Or cm = "showguiji" Or cm = "delete" Or cm = "showlocation" Then
@@ -174,7 +176,7 @@ Public Class index
                 ' distance, and course.
                 gjhtml += "[" & Math.Round(y0, 5) & "," & Math.Round(x0, 5)
                 ' The first point has no predecessor, so it adds no distance.
-                If i <> 0 And i <> m_tb.Rows.Count - 1 Then
+                If i <> 0 Then
                     dist = mmap.GetDistance(x, y, old_x, old_y)
                     dist_all += dist
                 End If

@@ -48,15 +48,27 @@ Public Class inc_map
         Return s
     End Function
 
+    ''' <summary>
+    ''' What users.pass keeps of a password: 12 characters of salt, then the PBKDF2 hash of the
+    ''' password with that salt, 32 characters in all. A new salt is drawn when none is given.
+    ''' </summary>
+    Public Function HashPass(ByVal pass As String, Optional ByVal salt As String = "") As String
+        If salt = "" Then
+            Dim rnd(8) As Byte
+            Security.Cryptography.RandomNumberGenerator.Create().GetBytes(rnd)
+            salt = Convert.ToBase64String(rnd)
+        End If
+        Dim kdf As New Security.Cryptography.Rfc2898DeriveBytes(pass, Text.Encoding.UTF8.GetBytes(salt), 10000)
+        Return salt & Convert.ToBase64String(kdf.GetBytes(15))
+    End Function
+
     Public Function GetUserID(ByVal user As String, ByVal pass As String, Optional ByRef rowme As Object = False)
         Dim db As New inc_map_dbconn(cx)
         Dim dbt As OleDb.OleDbConnection = db.GetDB(True)
         Dim cmd As New OleDb.OleDbCommand
-        cmd.CommandText = "SELECT * FROM [users] WHERE user=? AND pass=?;"
+        cmd.CommandText = "SELECT * FROM [users] WHERE user=?;"
         cmd.Parameters.Add(New OleDb.OleDbParameter("@P1", System.Data.OleDb.OleDbType.VarChar, 20))
         cmd.Parameters("@P1").Value = user
-        cmd.Parameters.Add(New OleDb.OleDbParameter("@P2", System.Data.OleDb.OleDbType.VarChar, 32))
-        cmd.Parameters("@P2").Value = pass
 
 
         cmd.Connection = dbt
@@ -69,7 +81,9 @@ Public Class inc_map
         Dim bok As Boolean = False
         If ds.Tables.Count > 0 Then
             If ds.Tables(0).Rows.Count > 0 Then
-                If IsNumeric(ds.Tables(0).Rows(0)("ID")) Then
+                ' users.pass holds the hash of the password (see HashPass), checked with its salt.
+                Dim stored As String = Convert.ToString(ds.Tables(0).Rows(0)("pass"))
+                If IsNumeric(ds.Tables(0).Rows(0)("ID")) AndAlso Len(stored) = 32 AndAlso stored = HashPass("" & pass, Left(stored, 12)) Then
                     bok = True
                     irec = ds.Tables(0).Rows(0)("ID")
                     If rowme Then

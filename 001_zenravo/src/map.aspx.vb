@@ -147,7 +147,7 @@ Public Class map
                 y1 = System.Math.Round(y1, 6)
                 cmds &= "[" & Math.Round(x1, 5) & "," & Math.Round(y1, 5)
                 Dim ddis2 As Double
-                If i <> 0 And i <> (m_rows.Count - 1) Then
+                If i <> 0 Then
                     ' stop points res
                     ddis2 = pmap.GetDistance(newx, newy, lastx, lasty)
                     ddistotal = ddistotal + ddis2

@@ -57,7 +57,7 @@ Public Class mb_getshare
                     tid = rows(0).Item("id")
                 End If
                 If tid > 0 And tid <> uid Then
-                    cmd.CommandText = "SELECT * FROM [shares] WHERE from=? AND to=?;"
+                    cmd.CommandText = "SELECT * FROM [shares] WHERE [from]=? AND [to]=?;"
                     cmd.Parameters.Clear()
                     cmd.Parameters.Add(New OleDbParameter("@P1", uid))
                     cmd.Parameters.Add(New OleDbParameter("@P2", tid))
@@ -66,7 +66,7 @@ Public Class mb_getshare
                     Else
                         cmd.CommandText = "INSERT INTO [shares]([from], [to]) VALUES(?,?); "
                         If conn2.ExecuteCmd(cmd) > 0 Then
-                            cmd.CommandText = "SELECT [users].name, [shares].id FROM [shares], [users] WHERE from=? AND to=? AND to=[users].id;"
+                            cmd.CommandText = "SELECT [users].name, [shares].id FROM [shares], [users] WHERE [from]=? AND [to]=? AND [to]=[users].id;"
                             conn2.GetRecords(cmd, rows)
                             If rows.Count > 0 Then
                                 context.Response.Write("Success")

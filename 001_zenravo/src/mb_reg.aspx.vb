@@ -26,7 +26,11 @@ Partial Public Class mb_reg
             cmd2.Connection = dbc2
             adp2 = New OleDbDataAdapter(cmd2)
             ds2 = New DataSet
-            adp2.Fill(ds2)
+            Try
+                adp2.Fill(ds2)
+            Finally
+                dbc2.Close()
+            End Try
             Dim ispass2 As Boolean = False
             If ds2.Tables.Count > 0 Then
                 If ds2.Tables(0).Rows.Count > 0 Then
@@ -42,7 +46,7 @@ Partial Public Class mb_reg
                 sqlstr2 = "INSERT INTO [users]([user],[pass],[name]) VALUES(?,?,?);"
                 cmd2.CommandText = sqlstr2
                 cmd2.Parameters.Add(New OleDbParameter("user", regUser))
-                cmd2.Parameters.Add(New OleDbParameter("pass", pass))
+                cmd2.Parameters.Add(New OleDbParameter("pass", pfun.HashPass(pass)))
                 cmd2.Parameters.Add(New OleDbParameter("name", Request("name")))
                 Dim rid As Object
                 rid = conn2.ExecuteCmd(cmd2)

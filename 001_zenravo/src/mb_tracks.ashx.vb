@@ -44,12 +44,15 @@ Public Class mb_tracks
             Dim conn As OleDbConnection = db.GetDB(True)
             cmd.Connection = conn
 
-            If cmd.ExecuteNonQuery > 0 Then
-                cx.Response.Write("Success")
-            Else
-                cx.Response.Write("Delete failed!")
-            End If
-            db.Close()
+            Try
+                If cmd.ExecuteNonQuery > 0 Then
+                    cx.Response.Write("Success")
+                Else
+                    cx.Response.Write("Delete failed!")
+                End If
+            Finally
+                db.Close()
+            End Try
             db = Nothing
         End If
 
