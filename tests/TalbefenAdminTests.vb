@@ -71,6 +71,7 @@ Public Class TalbefenAdminTests
         Assert.Contains("value=""0"" name=""m_detailsview$o_state""", a.Text(path))
         Post(a, path, a.Text(path), "m_detailsview$o_state", "1", "m_detailsview$bt_update", "更新")
         Assert.Contains("<span style=""color:red;font-weight:bold;"">" & name & "</span>", a.Text("admin/v_users.aspx?usertype=1"))
+        Assert.Contains("name=""m_detailsview$o_pcidtype""", Post(a, path, a.Text(path), "m_detailsview$o_pcidtype", "", "m_detailsview$bt_update", "更新"))
         Assert.Contains(">未找到<", a.Text("admin/v_users_edit.aspx?q_soft_id=1&q_reg_name=" & name & "x"))
     End Sub
 
@@ -80,7 +81,7 @@ Public Class TalbefenAdminTests
         Dim di = CInt(Date.Today.DayOfWeek) - 1
         If di = 0 Then di = 7
         Dim start = Date.Today.AddDays(-14 - (di - 2))
-        Assert.Contains("结算日期：" & Site.ShortDate(start) & " 到 " & Site.ShortDate(start.AddDays(7)), page)
+        Assert.Contains("结算日期：" & Site.ShortDate(start) & " 到 " & Site.ShortDate(start.AddDays(6)), page)
         Assert.DoesNotContain("结算日期", Site.TalbefenAdmin().Text("admin/v_orderlist.aspx?id=777"))
     End Sub
 

@@ -11,8 +11,8 @@ Public Class TalbefenTests
     End Function
 
     ''' <summary>Registers a customer through admin/inc_manage.aspx; returns its name and registration code as the page shows them.</summary>
-    Private Shared Function NewCustomer(ByVal softid As Integer, Optional ByVal ver As Integer = 2) As String()
-        Dim page = Site.TalbefenAdmin().PostBack("admin/inc_manage.aspx", Site.Form("softid", CStr(softid), "ver", CStr(ver), "username", Site.Unique("t"),
+    Private Shared Function NewCustomer(ByVal softid As Integer, Optional ByVal ver As Integer = 2, Optional ByVal prefix As String = "t") As String()
+        Dim page = Site.TalbefenAdmin().PostBack("admin/inc_manage.aspx", Site.Form("softid", CStr(softid), "ver", CStr(ver), "username", Site.Unique(prefix),
             "email", "c@example.com", "mobile", "", "othermsg", "", "bt_order", "注册"))
         Assert.DoesNotContain("无法获取用户信息", page)
         Return New String() {Regex.Match(page, "用户名：(\w+)<").Groups(1).Value, Regex.Match(page, "注册码：(\w+)<").Groups(1).Value}
@@ -86,6 +86,7 @@ Public Class TalbefenTests
         Assert.Contains("附加码错误！", page)
         Assert.DoesNotContain("登录成功", page)
         Assert.Contains("登录成功", SoftLogin(s, c(0).ToUpper(), c(1), 1))
+        Customer(NewCustomer(1, prefix:="Settle"), 1)
     End Sub
 
     ' T2, T3
@@ -97,6 +98,9 @@ Public Class TalbefenTests
         Assert.Contains(c(0), s.Text("users_net/menu_top.aspx"))
         Assert.Contains("新星邮件速递专家-专业版", s.Text("users_net/menu_left.aspx"))
         Assert.Equal("/users_net/login.aspx", Location(s.Send("users_net/logout.aspx")))
+        Assert.Contains("登录时间太长，请重新登录", s.Text("users_net/menu.aspx"))
+        s = Customer(c, 1)
+        s.DropCookie("seid")
         Assert.Contains("登录时间太长，请重新登录", s.Text("users_net/menu.aspx"))
     End Sub
 
@@ -199,6 +203,9 @@ Public Class TalbefenTests
         Assert.Contains("登录失败，用户名、密码错误！", a.PostBack("admin/login.aspx", Site.Form("username", "admin_fenmetra", "password", "x", "submit", "登录")))
         a = Site.TalbefenAdmin()
         Assert.Contains("inc_manage.aspx", a.Text("admin/manage.aspx"))
+        Dim lost = Site.TalbefenAdmin()
+        lost.DropCookie("admin_login_seid")
+        Assert.Equal("/admin/login.aspx", Location(lost.Send("admin/manage.aspx")))
         a.Text("admin/login.aspx?command=logout")
         Assert.Equal("/admin/login.aspx", Location(a.Send("admin/inc_manage.aspx")))
     End Sub
@@ -281,6 +288,13 @@ Public Class TalbefenTests
         Dim fixedpc = Customer(NewCustomer(5), 5)
         fixedpc.Text("users_net/serial.aspx", Site.Form("action", "save", "code0", "4005", "code1", ""))
         Assert.Contains("此软件为固定电脑，不能修改机器码", fixedpc.Text("users_net/serial.aspx", Site.Form("action", "save", "code0", "4006", "code1", "")))
+        ' At most 20 codes, whatever count is stored; with no stored count the page shows two codes and saves both.
+        c = NewCustomer(4)
+        EditCustomer(4, c(0), "m_detailsview$o_reg_serial_num", "25")
+        Assert.Contains("机器码1： -> 4007", Customer(c, 4).Text("users_net/serial.aspx", Site.Form("action", "save", "code0", "4007")))
+        c = NewCustomer(4)
+        Site.Db("002_talbefen/src/App_Data/talbefen.db", "UPDATE reg_suppbs SET reg_serial_num=NULL WHERE reg_name=?", c(0))
+        Assert.Contains("机器码2： -> 4009", Customer(c, 4).Text("users_net/serial.aspx", Site.Form("action", "save", "code0", "4008", "code1", "4009")))
     End Sub
 
     <Fact>
@@ -315,6 +329,9 @@ Public Class TalbefenTests
         Dim s = Customer(c, 4)
         Assert.Contains("使用期限（2020/1/1）已到。请续费后使用！", Auth(c(0), Key(c(1), "1", 4)))
         Assert.Contains("升级日期已过，请续费后下载！", s.Text("users_net/downsoft.aspx", Site.Form("downserver", "", "langcode", "cn")))
+        ' A renamed account is logged out of the customer centre.
+        EditCustomer(4, c(0), "用户名", c(0) & "r")
+        Assert.Contains("<a href=""login.aspx"" target=""_top"">登录</a>", s.Text("users_net/how_use.aspx"))
     End Sub
 
     <Fact>

@@ -197,6 +197,7 @@ Public Class startdown
             Fso = CreateObject("Scripting.FileSystemObject")
             If Not Fso.FileExists(m_page.Server.MapPath(downurl)) Then
                 m_page.Response.Write("<b>文件未找到</b><br>")
+                downurl = ""
             End If
             Fso = Nothing
         End If

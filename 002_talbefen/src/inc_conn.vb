@@ -52,8 +52,11 @@ Public Class inc_conn
             m_userinfo = m_page.Session("user_data")
             da_users = GetUserDataSet()
             da_users.Fill(ds_users)
-            If ds_users.Tables.Count > 0 Then
+            ' A registration that is gone (deleted or renamed) ends the login.
+            If ds_users.Tables.Count > 0 AndAlso ds_users.Tables(0).Rows.Count > 0 Then
                 rs_users = ds_users.Tables(0).Rows(0)
+            Else
+                m_islogin = False
             End If
         End If
     End Sub
@@ -155,7 +158,7 @@ Public Class inc_conn
         Dim islogin As Boolean
         islogin = False
         If (m_page.Session("user_loginid") <> "" AndAlso _
-            StrComp(m_page.Session("user_loginid"), m_page.Request.Cookies.Get("seid").Value, vbTextCompare) = 0) AndAlso Len(m_page.Session("user_loginid")) = 32 Then
+            StrComp(m_page.Session("user_loginid"), m_page.Request.Cookies.Get("seid")?.Value, vbTextCompare) = 0) AndAlso Len(m_page.Session("user_loginid")) = 32 Then
             islogin = True
         End If
         If Not islogin Then
@@ -167,7 +170,7 @@ Public Class inc_conn
         Dim islogin As Boolean
         islogin = False
         If (m_page.Session("admin_login_seid") <> "" AndAlso _
-            StrComp(m_page.Session("admin_login_seid"), m_page.Request.Cookies.Get("admin_login_seid").Value, vbTextCompare) = 0) AndAlso Len(m_page.Session("admin_login_seid")) = 32 Then
+            StrComp(m_page.Session("admin_login_seid"), m_page.Request.Cookies.Get("admin_login_seid")?.Value, vbTextCompare) = 0) AndAlso Len(m_page.Session("admin_login_seid")) = 32 Then
             islogin = True
         End If
 
@@ -324,7 +327,11 @@ Public Class inc_conn
         da = New OleDbDataAdapter(cmd)
         Dim ds As DataSet
         ds = New DataSet
-        da.Fill(ds)
+        Try
+            da.Fill(ds)
+        Finally
+            conn.Close()
+        End Try
         ConfigDB_Execute = False
         If ds.Tables.Count > 0 Then
             If ds.Tables(0).Rows.Count > 0 Then
@@ -333,7 +340,6 @@ Public Class inc_conn
             End If
         End If
 
-        conn.Close()
         conn = Nothing
         ds = Nothing
         da = Nothing

@@ -32,7 +32,7 @@ Partial Public Class login
 
         Dim strsmf_loginid As Object
 
-        m_reg_name = m_conn.GetFiltedText(Request("reg_name"))
+        m_reg_name = Request("reg_name")
 
         l_reg_code = Request("reg_code")
         Dim m_softid As Integer = Request("softid")
@@ -103,6 +103,7 @@ Partial Public Class login
             pub_errtext = Err.Description
             Exit Sub
         End If
+        On Error GoTo 0
 
         If ds_pub.Tables.Count = 0 Then
             pub_errtext = "数据库打开失败！"

@@ -31,7 +31,9 @@ Public Class admin_login
         End If
         Dim usernme = Request("username")
         Dim pwd = Request("password")
-        If usernme = "admin_fenmetra" And pwd = "CHANGE_ME_PASSWORD" Then
+        ' The administrator's name and password are web.config's appSettings admin_username and admin_password.
+        Dim cfg = System.Configuration.ConfigurationManager.AppSettings
+        If Len(cfg("admin_password")) > 0 And usernme = cfg("admin_username") And pwd = cfg("admin_password") Then
             login()
         ElseIf usernme <> "" Or pwd <> "" Then
             pub_msgtext = "登录失败，用户名、密码错误！"

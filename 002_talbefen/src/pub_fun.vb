@@ -195,12 +195,12 @@ Public Class pub_fun
   JMail.MailServerPassword = "YOUR_SMTP_PASSWORD"
   JMail.From = "noreply@company.example"
 
-  JMail.Send("smtp.qq.com")           '发送邮件的SMTP服务器
+  Dim bsent As Boolean = JMail.Send("smtp.qq.com")           '发送邮件的SMTP服务器
   logs = JMail.Log
 
   JMail = Nothing
 
-  Send_Mail = True
+  Send_Mail = bsent
   If Err.Number <> 0 Then
    logs = logs + Err.Description & JMail.ToString
    Send_Mail = False
@@ -379,9 +379,9 @@ Public Class pub_fun
 
    strret = strret & "<table border=""0"" id=""table1"" cellspacing=""0"" cellpadding=""0"" style=""text-align: left;"
    strret = strret & "border: 3px LightSteelBlue solid; margin: auto; background-color: White; width: 100%;"
-   strret = strret & "border-collapse: collapse; height: " & ah & "px"">"
+   strret = strret & "border-collapse: collapse; height: " & h & "px"">"
 
-   strret = strret & "<tr style=""height:20px; curosr:point;"" id=""div_title"" onmousedown=""dt_mousedown('" & name & "', this);"" onmousemove=""dt_mousemove();"" onmouseup=""dt_mouseup();"" >"
+   strret = strret & "<tr style=""height:20px; cursor:pointer;"" id=""div_title"" onmousedown=""dt_mousedown('" & name & "', this);"" onmousemove=""dt_mousemove();"" onmouseup=""dt_mouseup();"" >"
    strret = strret & "<td colspan=""2"" style=""background-color: LightSteelBlue;"" class=""td_detail"">"
    strret = strret & "<span style=""margin-left: 5px; margin-top: 5px; line-height: 20px;""><b>详细信息</b></span>"
    strret = strret & "<input style=""float: right"" type=""image"" src=""images/btclose.gif"" value=""X"" onclick=""document.getElementById('" & name & "').style.display='none';return false;"" />"
@@ -389,7 +389,7 @@ Public Class pub_fun
    strret = strret & "</tr>"
 
    strret = strret & "<tr>"
-   strret = strret & "<td style=""padding:1px; height:" & ah - 20 & "px;"">"
+   strret = strret & "<td style=""padding:1px; height:" & h - 20 & "px;"">"
   Else
    strret = strret & "</td>"
    strret = strret & "</tr>"

@@ -42,12 +42,14 @@ Partial Public Class serial
                     ReDim db_serial(1)
                 End If
                 If DBNull.Value.Equals(m_conn.rs_users("reg_serial_num")) Then
-                    ' With no stored slot count the page shows two slots, but fun_saveresult reads
-                    ' only one posted code in that case.
+                    ' With no stored slot count the page shows two slots, and fun_saveresult reads
+                    ' two posted codes in that case (one for a card).
                     m_maxpcid = 2
                 Else
                     m_maxpcid = m_conn.rs_users("reg_serial_num")
                 End If
+                ' At most the 20 slots that fun_saveresult reads and pcode holds.
+                If m_maxpcid > 20 Then m_maxpcid = 20
                 ' Grow the array so indices 0 to m_maxpcid-1 exist for the loops below. For
                 ' example, a stored "123" splits to one element, and with m_maxpcid 2 it becomes
                 ' three slots.
@@ -76,7 +78,7 @@ Partial Public Class serial
             If m_conn.m_userinfo.iscard Then
                 pcimax = 1
             Else
-                pcimax = 1
+                pcimax = 2
             End If
         End If
         ' Cap at 20 because the read loop below runs 0 to 19 and pcode holds 21 entries.

@@ -8,8 +8,7 @@ Partial Public Class v_dbfile
     Public m_pubfun As New pub_fun
     Private Sub manage_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) _
         Handles Me.Disposed
-        ' Only the connection assigned last is disposed here, because ShowData and the refresh
-        ' handler each replace m_conn.
+        ' Only the connection assigned last is disposed here; ShowData disposes the one it replaces.
         m_conn.Dispose()
     End Sub
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
@@ -62,6 +61,7 @@ Partial Public Class v_dbfile
         Dim m_cmd As New OleDbCommand
         Dim m_ds As DataSet
 
+        m_conn.Dispose()
         m_conn = New inc_conn(Context)
 
         ' sp_helpfile returns one row per file of the current database.

@@ -55,6 +55,8 @@ Partial Public Class v_download
             ' The response is decoded as code page 936 and placed in the label as it is.
             my_readstream = New IO.StreamReader(my_downstream, Encoding.GetEncoding(936))
             my_ret = my_readstream.ReadToEnd()
+            my_readstream.Close()
+            my_rander.Dispose()
             m_info.Text = my_ret
             UpdatePanel1.DataBind()
         End If

@@ -118,7 +118,7 @@ Public Class v_orderlist
         sqltext = sqltext & "<tr><td colspan=3 class=""td_detail"">"
         ' Weekday counts Sunday as 1, so minus 1 shows Sunday as 0. end_day is exclusive, so a day
         ' is taken off to show the last day included.
-        sqltext = sqltext & "结算日期：" & start_day & " 到 " & end_day & " （星期" & (Weekday(start_day) - 1) & " - 星期" & (Weekday(end_day.AddDays(-1)) - 1) & "）</td></tr>"
+        sqltext = sqltext & "结算日期：" & start_day & " 到 " & end_day.AddDays(-1) & " （星期" & (Weekday(start_day) - 1) & " - 星期" & (Weekday(end_day.AddDays(-1)) - 1) & "）</td></tr>"
 
         'compulate the sbfee '帐户金额：132.4+20=152.4
         sqltext = sqltext & "<tr><td class=""td_detail"">结算金额：" & i & "</td>"

@@ -80,7 +80,7 @@ Public Class v_users_edit
     End Sub
 
     Protected Sub m_detailsview_ItemCommand(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.DetailsViewCommandEventArgs) Handles m_detailsview.ItemCommand
-        Dim ID As Integer = Convert.ToInt32(e.CommandArgument)
+        Dim ID As Integer = Val(e.CommandArgument)
         ' The select is rebuilt from the bound record's key so the postback rebinds the same
         ' record.
         Dim userid = Convert.ToInt32(m_detailsview.DataKey.Value)
@@ -132,8 +132,8 @@ Public Class v_users_edit
     Protected Sub m_detailsview_ItemUpdated(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.DetailsViewUpdatedEventArgs) Handles m_detailsview.ItemUpdated
 
         ' Machine-code work runs only for products with machine codes and for records whose
-        ' pcidtype is not zero.
-        If m_sinfo.haspcid And e.NewValues("pcidtype") <> 0 Then
+        ' pcidtype is not zero (an empty pcidtype counts as zero).
+        If m_sinfo.haspcid AndAlso Val(e.NewValues("pcidtype")) <> 0 Then
             If e.OldValues("reg_name") <> e.NewValues("reg_name") Then
                 ' Renames the machine-code rows so they stay linked to the renamed customer.
                 pub_dbserver.UpdateCommand = "UPDATE [" & m_sinfo.tab_reg & "_pcid] SET reg_name=? WHERE reg_name=?;"

@@ -34,7 +34,7 @@
 <asp:TemplateField HeaderText="类型"><EditItemTemplate><asp:TextBox ID="o_reg_type" runat="server" Text='<%# Bind("reg_type") %>' /></EditItemTemplate></asp:TemplateField>
 <asp:TemplateField HeaderText="机器码类型"><EditItemTemplate><asp:TextBox ID="o_pcidtype" runat="server" Text='<%# Bind("pcidtype") %>' /></EditItemTemplate></asp:TemplateField>
 </Fields>
-<FooterTemplate><asp:Button ID="bt_update" runat="server" CommandName="Update" CommandArgument="0" Text="更新" /></FooterTemplate>
+<FooterTemplate><asp:Button ID="bt_update" runat="server" CommandName="Update" Text="更新" /></FooterTemplate>
 </asp:DetailsView>
 <asp:SqlDataSource ID="pub_dbserver" runat="server" SelectCommand="select 0 where 1=0"><SelectParameters /><UpdateParameters /></asp:SqlDataSource>
 <asp:UpdateProgress ID="UpdateProgress1" runat="server"><ProgressTemplate>...</ProgressTemplate></asp:UpdateProgress>
