@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="../inc_manage.aspx.vb" Inherits="talbefen.m_order_reg" %>
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="inc_manage.aspx.vb" Inherits="talbefen.m_order_reg" %>
 <html>
 <head><title>新用户注册</title></head>
 <body>

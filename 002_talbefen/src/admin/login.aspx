@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="../login.aspx.vb" Inherits="talbefen.admin_login" %>
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="login.aspx.vb" Inherits="talbefen.admin_login" %>
 <html>
 <head><title>管理登录</title></head>
 <body>

@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="../manage.aspx.vb" Inherits="talbefen.manage" %>
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="manage.aspx.vb" Inherits="talbefen.manage" %>
 <html>
 <head><title>管理</title></head>
 <body>

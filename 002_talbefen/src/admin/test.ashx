@@ -1,1 +1,1 @@
-<%@ WebHandler Language="vb" CodeBehind="../test.ashx.vb" Class="talbefen.test" %>
+<%@ WebHandler Language="vb" CodeBehind="test.ashx.vb" Class="talbefen.test" %>

@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="../v_component.aspx.vb" Inherits="talbefen.v_component" %>
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="v_component.aspx.vb" Inherits="talbefen.v_component" %>
 <html>
 <head><title>组件</title></head>
 <body>

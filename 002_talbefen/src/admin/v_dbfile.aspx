@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="../v_dbfile.aspx.vb" Inherits="talbefen.v_dbfile" %>
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="v_dbfile.aspx.vb" Inherits="talbefen.v_dbfile" %>
 <html>
 <head><title>数据库</title></head>
 <body>

@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="../v_download.aspx.vb" Inherits="talbefen.v_download" %>
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="v_download.aspx.vb" Inherits="talbefen.v_download" %>
 <html>
 <head><title>下载</title></head>
 <body>

@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="../v_fpinfo.aspx.vb" Inherits="talbefen.v_fpinfo" %>
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="v_fpinfo.aspx.vb" Inherits="talbefen.v_fpinfo" %>
 <html>
 <head id="Head1" runat="server"><title>发票</title></head>
 <body>

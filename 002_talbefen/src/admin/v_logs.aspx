@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="../v_logs.aspx.vb" Inherits="talbefen.v_logs" %>
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="v_logs.aspx.vb" Inherits="talbefen.v_logs" %>
 <html>
 <head><title>日志</title></head>
 <body>

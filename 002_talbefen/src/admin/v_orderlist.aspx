@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="../v_orderlist.aspx.vb" Inherits="talbefen.v_orderlist" %>
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="v_orderlist.aspx.vb" Inherits="talbefen.v_orderlist" %>
 <html>
 <head id="Head1" runat="server"><title>订单</title></head>
 <body>

@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="../v_pcids.aspx.vb" Inherits="talbefen.v_pcids" %>
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="v_pcids.aspx.vb" Inherits="talbefen.v_pcids" %>
 <html>
 <head><title>机器码</title></head>
 <body>

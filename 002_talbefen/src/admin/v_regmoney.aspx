@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="../v_regmoney.aspx.vb" Inherits="talbefen.v_regmoney" %>
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="v_regmoney.aspx.vb" Inherits="talbefen.v_regmoney" %>
 <html>
 <head><title>汇款</title></head>
 <body>

@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="../v_srv_envs.aspx.vb" Inherits="talbefen.v_srv_envs" %>
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="v_srv_envs.aspx.vb" Inherits="talbefen.v_srv_envs" %>
 <html>
 <head><title>服务器</title></head>
 <body>

@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="../v_users.aspx.vb" Inherits="talbefen.v_users" %>
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="v_users.aspx.vb" Inherits="talbefen.v_users" %>
 <html>
 <head><title>用户</title>
 <script type="text/javascript">

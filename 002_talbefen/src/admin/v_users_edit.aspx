@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="../v_users_edit.aspx.vb" Inherits="talbefen.v_users_edit" %>
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="v_users_edit.aspx.vb" Inherits="talbefen.v_users_edit" %>
 <html>
 <head><title>用户修改</title></head>
 <body>

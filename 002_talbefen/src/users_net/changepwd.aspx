@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="../changepwd.aspx.vb" Inherits="talbefen.changepwd" %>
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="changepwd.aspx.vb" Inherits="talbefen.changepwd" %>
 <html>
 <head><title>修改注册码</title></head>
 <body>

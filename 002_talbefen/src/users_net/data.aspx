@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="../data.aspx.vb" Inherits="talbefen.userdata" %>
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="data.aspx.vb" Inherits="talbefen.userdata" %>
 <html>
 <head><title>客户资料</title></head>
 <body>

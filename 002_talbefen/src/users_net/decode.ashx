@@ -1,1 +1,1 @@
-<%@ WebHandler Language="vb" CodeBehind="../decode.ashx.vb" Class="talbefen.decode" %>
+<%@ WebHandler Language="vb" CodeBehind="decode.ashx.vb" Class="talbefen.decode" %>

@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="../Downsoft.aspx.vb" Inherits="talbefen.downsoft" %>
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="downsoft.aspx.vb" Inherits="talbefen.downsoft" %>
 <html>
 <head><title>下载软件</title></head>
 <body>

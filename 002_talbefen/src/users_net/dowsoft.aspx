@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="../Dowsoft.aspx.vb" Inherits="talbefen.dowsel" %>
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="dowsoft.aspx.vb" Inherits="talbefen.dowsel" %>
 <html>
 <head><title>下载软件</title></head>
 <body>

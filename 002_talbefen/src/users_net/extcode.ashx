@@ -1,1 +1,1 @@
-<%@ WebHandler Language="vb" CodeBehind="../extcode.ashx.vb" Class="talbefen.extcode" %>
+<%@ WebHandler Language="vb" CodeBehind="extcode.ashx.vb" Class="talbefen.extcode" %>

@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="../getlicense.aspx.vb" Inherits="talbefen.getlicense" %>
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="getlicense.aspx.vb" Inherits="talbefen.getlicense" %>
 <html>
 <head id="Head1" runat="server"><title>授权数据</title></head>
 <body>

@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="../how_use.aspx.vb" Inherits="talbefen.how_use" %>
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="how_use.aspx.vb" Inherits="talbefen.how_use" %>
 <html>
 <head><title>使用说明</title></head>
 <body>

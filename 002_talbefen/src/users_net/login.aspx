@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="../login.2.aspx.vb" Inherits="talbefen.login" %>
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="login.aspx.vb" Inherits="talbefen.login" %>
 <html>
 <head><title>客户中心登录</title></head>
 <body>

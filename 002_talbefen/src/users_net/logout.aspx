@@ -1,1 +1,1 @@
-<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="../logout.aspx.vb" Inherits="talbefen.logout" %>
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="logout.aspx.vb" Inherits="talbefen.logout" %>

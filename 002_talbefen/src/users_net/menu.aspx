@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="../menu.aspx.vb" Inherits="talbefen.menu" %>
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="menu.aspx.vb" Inherits="talbefen.menu" %>
 <html>
 <head><title>客户中心</title></head>
 <% If m_islogin Then %>

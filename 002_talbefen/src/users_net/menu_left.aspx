@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="../menu_left.aspx.vb" Inherits="talbefen.menu_left" %>
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="menu_left.aspx.vb" Inherits="talbefen.menu_left" %>
 <html>
 <body>
 <% If m_conn.m_islogin Then %><%= m_conn.m_userinfo.softname %><br />

@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="../menu_top.aspx.vb" Inherits="talbefen.menu_top" %>
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="menu_top.aspx.vb" Inherits="talbefen.menu_top" %>
 <html>
 <body>
 <% If m_islogin Then %><b><%= m_userinfo.title_user %></b> <%= Server.HtmlEncode(m_userinfo.reg_name) %> <a href="logout.aspx" target="_top">退出</a>

@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="../serial.aspx.vb" Inherits="talbefen.serial" %>
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="serial.aspx.vb" Inherits="talbefen.serial" %>
 <html>
 <head><title>机器码</title></head>
 <body>

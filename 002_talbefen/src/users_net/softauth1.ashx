@@ -1,1 +1,1 @@
-<%@ WebHandler Language="vb" CodeBehind="../softauth1.ashx.vb" Class="talbefen.softauth1" %>
+<%@ WebHandler Language="vb" CodeBehind="softauth1.ashx.vb" Class="talbefen.softauth1" %>

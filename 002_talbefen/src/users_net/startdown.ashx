@@ -1,1 +1,1 @@
-<%@ WebHandler Language="vb" CodeBehind="../downsoft.ashx.vb" Class="talbefen.startdown" %>
+<%@ WebHandler Language="vb" CodeBehind="startdown.ashx.vb" Class="talbefen.startdown" %>

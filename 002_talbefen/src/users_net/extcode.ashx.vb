@@ -5,7 +5,7 @@ Imports System.Web.SessionState
 
 ''' <summary>
 ''' The extra code of the customer login: four random digits kept in Session("user_extcode"), which
-''' login.2.aspx.vb compares with the posted ext_code, and shown to the visitor as a PNG image.
+''' users_net/login.aspx.vb compares with the posted ext_code, and shown to the visitor as a PNG image.
 ''' </summary>
 Public Class extcode
     Implements IHttpHandler, IRequiresSessionState
