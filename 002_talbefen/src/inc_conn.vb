@@ -33,9 +33,9 @@ Public Class inc_conn
         On Error Resume Next
         m_conn.Close()
         m_conn.Dispose()
-        DBObjeDisopse(da_users, ds_users, cmd_users)
+        DBObjDispose(da_users, ds_users, cmd_users)
     End Sub
-    Public Sub DBObjeDisopse(ByRef da As OleDbDataAdapter, ByRef ds As DataSet, ByRef cmd As OleDbCommand)
+    Public Sub DBObjDispose(ByRef da As OleDbDataAdapter, ByRef ds As DataSet, ByRef cmd As OleDbCommand)
         If Not da Is Nothing Then
             da.SelectCommand.Dispose()
             da.Dispose()
@@ -100,7 +100,7 @@ Public Class inc_conn
             m_provider = "System.Data.OleDb"
         End If
     End Sub
-    Public Sub SetDataSocurceEnv(ByRef db As SqlDataSource)
+    Public Sub SetDataSourceEnv(ByRef db As SqlDataSource)
         db.ProviderName = m_provider
         db.ConnectionString = m_strdsn
     End Sub

@@ -18,7 +18,7 @@ Partial Public Class v_download
             Response.Redirect("login.aspx")
             Response.End()
         End If
-        m_conn.SetDataSocurceEnv(pub_dbserver)
+        m_conn.SetDataSourceEnv(pub_dbserver)
 
         ' A missing, non-numeric, zero or negative softid falls back to 1.
         If Not Integer.TryParse(Request("softid"), m_softid) Or m_softid <= 0 Then m_softid = 1

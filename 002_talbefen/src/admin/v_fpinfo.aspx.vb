@@ -20,8 +20,8 @@ Partial Public Class v_fpinfo
 
         ' Both data sources are configured on every load, before any handler changes their
         ' commands.
-        m_conn.SetDataSocurceEnv(m_db_edit)
-        m_conn.SetDataSocurceEnv(pub_dbserver)
+        m_conn.SetDataSourceEnv(m_db_edit)
+        m_conn.SetDataSourceEnv(pub_dbserver)
     End Sub
     ''' <summary>
     ''' Known operation codes map to display labels. Any other code is returned unchanged.

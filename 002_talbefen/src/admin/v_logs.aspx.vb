@@ -21,8 +21,8 @@ Public Class v_logs
             Response.Redirect("login.aspx")
             Response.End()
         End If
-        m_conn.SetDataSocurceEnv(m_db_edit)
-        m_conn.SetDataSocurceEnv(pub_dbserver)
+        m_conn.SetDataSourceEnv(m_db_edit)
+        m_conn.SetDataSourceEnv(pub_dbserver)
 
     End Sub
 

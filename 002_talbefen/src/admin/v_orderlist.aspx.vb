@@ -16,7 +16,7 @@ Public Class v_orderlist
         Call m_conn.Dispose()
     End Sub
 
-    Private Sub SetNoramlDatabase()
+    Private Sub SetNormalDatabase()
         'db select
         If pub_dbserver.SelectParameters.Count = 0 Then
             pub_dbserver.SelectParameters.Add("Bank", "%-" & Request("id") & "-%")
@@ -31,11 +31,11 @@ Public Class v_orderlist
             Response.End()
         End If
 
-        Call m_conn.SetDataSocurceEnv(pub_dbserver)
-        Call m_conn.SetDataSocurceEnv(m_db_detail)
-        Call m_conn.SetDataSocurceEnv(m_db_edit)
+        Call m_conn.SetDataSourceEnv(pub_dbserver)
+        Call m_conn.SetDataSourceEnv(m_db_detail)
+        Call m_conn.SetDataSourceEnv(m_db_edit)
 
-        SetNoramlDatabase()
+        SetNormalDatabase()
 
         ' This id matches the order number pattern used in every GetEbankInfo query.
         If Request("id") = "10141" Then
@@ -150,7 +150,7 @@ Public Class v_orderlist
             rows = pub_dbserver.Delete()
 
             m_info.Text = "执行删除操作，共删除" & rows.ToString() & "条记录。"
-            SetNoramlDatabase()
+            SetNormalDatabase()
 
             UpdatePanel1.DataBind()
         End If

@@ -9,7 +9,7 @@ Public Class v_pcids
     ''' <summary>
     ''' Converting to Int32 first means only a number reaches the SQL text; a missing id becomes 0.
     ''' </summary>
-    Private Sub SetNoramlDatabase()
+    Private Sub SetNormalDatabase()
         Dim id = Convert.ToInt32(Request("id"))
         pub_dbserver.SelectCommand = "SELECT * FROM [" & m_sinfo.tab_reg & "_pcid] where id=" & id.ToString & ";"
     End Sub
@@ -28,10 +28,10 @@ Public Class v_pcids
             Response.End()
         End If
 
-        m_conn.SetDataSocurceEnv(Me.pub_dbserver)
-        ' Must run before SetNoramlDatabase, which builds the table name from tab_reg.
+        m_conn.SetDataSourceEnv(Me.pub_dbserver)
+        ' Must run before SetNormalDatabase, which builds the table name from tab_reg.
         m_conn.FillSessionInfo(Convert.ToInt16(Request("usertype")), m_sinfo)
-        SetNoramlDatabase()
+        SetNormalDatabase()
 
     End Sub
 

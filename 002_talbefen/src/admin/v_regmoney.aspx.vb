@@ -9,7 +9,7 @@ Public Class v_regmoney
     Public m_conn As inc_conn
     Public m_pubfun As pub_fun = New pub_fun()
 
-    Private Sub SetNoramlDatabase()
+    Private Sub SetNormalDatabase()
         Me.pub_dbserver.SelectCommand = "SELECT id, money, wdate, name, bank, soft, result FROM regmoney order by wdate DESC"
     End Sub
 
@@ -25,9 +25,9 @@ Public Class v_regmoney
             ' never set up for that request.
             Response.End()
         End If
-        m_conn.SetDataSocurceEnv(Me.pub_dbserver)
-        m_conn.SetDataSocurceEnv(Me.m_db_detail)
-        SetNoramlDatabase()
+        m_conn.SetDataSourceEnv(Me.pub_dbserver)
+        m_conn.SetDataSourceEnv(Me.m_db_detail)
+        SetNormalDatabase()
     End Sub
 
     Protected Sub bt_delsel_Command(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.CommandEventArgs) Handles bt_delsel.Command
@@ -38,7 +38,7 @@ Public Class v_regmoney
             pub_dbserver.DeleteCommand = "delete from [regmoney] where id=" + Replace(Request("selid"), ",", " or id=") + ";"
             Dim num As Integer = pub_dbserver.Delete()
             m_info.Text = "执行删除操作，共删除" + num.ToString + "条记录。"
-            SetNoramlDatabase()
+            SetNormalDatabase()
             UpdatePanel1.DataBind()
         End If
     End Sub

@@ -6,7 +6,7 @@ Partial Public Class v_users
     Public m_pubfun As pub_fun = New pub_fun()
     Public m_sinfo As ST_USERS_INFO = New ST_USERS_INFO
 
-    Private Sub SetNoramlDatabase()
+    Private Sub SetNormalDatabase()
         ' tab_reg and title_user come from FillSessionInfo, so this must run after that call in
         ' Page_Load.
         Me.pub_dbserver.SelectCommand = "SELECT [id],[state], [reg_date], [reg_name], [state], [reg_serial_num], [lastuse], [reg_times], [lastver] FROM [" + m_sinfo.tab_reg + "] order by id DESC"
@@ -23,12 +23,12 @@ Partial Public Class v_users
             Response.Redirect("login.aspx")
             Response.End()
         End If
-        m_conn.SetDataSocurceEnv(Me.pub_dbserver)
-        m_conn.SetDataSocurceEnv(Me.m_db_detail)
+        m_conn.SetDataSourceEnv(Me.pub_dbserver)
+        m_conn.SetDataSourceEnv(Me.m_db_detail)
         ' A missing usertype converts to 0; a non-numeric or out-of-range value throws before any
         ' query is set.
         m_conn.FillSessionInfo(Convert.ToInt16(Request("usertype")), m_sinfo)
-        SetNoramlDatabase()
+        SetNormalDatabase()
     End Sub
 
     Protected Sub GridView1_DataBound(ByVal sender As Object, ByVal e As System.EventArgs) Handles GridView1.DataBound

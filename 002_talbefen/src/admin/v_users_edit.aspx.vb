@@ -32,7 +32,7 @@ Public Class v_users_edit
             Response.Redirect("login.aspx")
             Response.End()
         End If
-        m_conn.SetDataSocurceEnv(Me.pub_dbserver)
+        m_conn.SetDataSourceEnv(Me.pub_dbserver)
         Dim id = Request("id")
         Dim q_reg_name = Request("q_reg_name")
         Dim softid = Request("q_soft_id")

@@ -326,7 +326,7 @@ Public Class decode
                     If result Then Exit For
                 Next
             End If
-            m_conn.DBObjeDisopse(PCIDDA, PCIDDATA, ocom)
+            m_conn.DBObjDispose(PCIDDA, PCIDDATA, ocom)
         End If
 
         If Not b_isreg Then m_data.code = "机器码未注册，请先到网站登录客户中心注册此机器码：" & reg_serial & "。[Machine code is incorrect]"

@@ -43,7 +43,7 @@ Public Class dowsel
                 If (reds.Tables.Count > 0) Then
                     m_update = reds.Tables(0).Rows(0).Item("up_date")
                 End If
-                m_conn.DBObjeDisopse(re_select, reds, cmds)
+                m_conn.DBObjDispose(re_select, reds, cmds)
             End If
 
             If (m_update <> "") Then
@@ -77,7 +77,7 @@ Public Class dowsel
         Dim ds_softlist As New DataSet
         da_softlist.Fill(ds_softlist)
         If (ds_softlist.Tables.Count = 0) Then
-            m_conn.DBObjeDisopse(da_softlist, ds_softlist, cmds)
+            m_conn.DBObjDispose(da_softlist, ds_softlist, cmds)
             Return
         End If
         Dim dlsoft As New DataTable
@@ -102,7 +102,7 @@ Public Class dowsel
         Next
         Response.Write("</table>" + vbNewLine)
 
-        m_conn.DBObjeDisopse(da_softlist, ds_softlist, cmds)
+        m_conn.DBObjDispose(da_softlist, ds_softlist, cmds)
     End Sub
 
 

@@ -87,7 +87,7 @@ Public Class how_use
                 End If
                 Response.Write("</td></tr>" & vbNewLine)
             End If
-            m_conn.DBObjeDisopse(pcid_da, ds, cmd)
+            m_conn.DBObjDispose(pcid_da, ds, cmd)
 
         End If
     End Sub

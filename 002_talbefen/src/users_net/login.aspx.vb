@@ -176,7 +176,7 @@ Partial Public Class login
         cocket_pub = New System.Web.HttpCookie("seid", CStr(strsmf_loginid))
         Response.Cookies.Add(cocket_pub)
 
-        m_conn.DBObjeDisopse(oada_pub, ds_pub, cmm_pub)
+        m_conn.DBObjDispose(oada_pub, ds_pub, cmm_pub)
 
     End Sub
 

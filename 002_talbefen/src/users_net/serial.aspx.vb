@@ -290,6 +290,6 @@ Partial Public Class serial
         Response.Write("<br />")
         Response.Write("<b>提示：</b>备注中可以填写任意关于此机器码的信息，用来表明这是哪台电脑。<br />")
 
-        m_conn.DBObjeDisopse(da_c, ds_c, cmdstr)
+        m_conn.DBObjDispose(da_c, ds_c, cmdstr)
     End Sub
 End Class

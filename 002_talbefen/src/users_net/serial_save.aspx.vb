@@ -146,7 +146,7 @@ Partial Public Class serial_save
             SavePCID = "未找到记录！"
         End If
 
-        m_conn.DBObjeDisopse(mAdapter, dst, dbcmd)
+        m_conn.DBObjDispose(mAdapter, dst, dbcmd)
     End Function
 
     Sub Outputmsg(ByVal atext As String, ByVal alid As Integer)

@@ -150,7 +150,7 @@ Public Class softauth1
         End If
 
 EndData:
-        m_conn.DBObjeDisopse(da, ds, WhereObj)
+        m_conn.DBObjDispose(da, ds, WhereObj)
 EndPage:
         m_conn.Dispose()
     End Sub
@@ -425,7 +425,7 @@ EndPage:
                     End With
                 Next
             End If
-            m_conn.DBObjeDisopse(da1, ds1, whrObj)
+            m_conn.DBObjDispose(da1, ds1, whrObj)
         End If
         If hasSerail = False Then
             m_data.code = "机器码未注册，请先到网站登录客户中心注册此机器码：" & reg_serial & "。[Machine code is incorrect]"

@@ -144,7 +144,7 @@ Public Class startdown
                 result = True
             End If
         End If
-        m_conn.DBObjeDisopse(da, ds, cmd)
+        m_conn.DBObjDispose(da, ds, cmd)
         Return result
     End Function
 
