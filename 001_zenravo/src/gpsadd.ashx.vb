@@ -43,9 +43,9 @@ Public Class gpsadd
         End If
 
         Dim id As Integer = -1
-        Dim bInit As New inc_map(cx)
+        Dim pfun As New inc_map(cx)
         If Len(suser) > 0 And Len(spwd) > 0 Then    ' is user login
-            id = bInit.GetUserID(suser, spwd, True)
+            id = pfun.GetUserID(suser, spwd, True)
             If (stype And LOGTYPE_LOCATION) AndAlso id > 0 Then
                 Dim _sqlcommand As New OleDb.OleDbCommand()
                 _sqlcommand.CommandText = "UPDATE [users] SET l_date=?, l_latitude=?, l_longitude=?, l_speed=?, l_course=? WHERE ID=?;"

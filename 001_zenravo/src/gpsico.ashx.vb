@@ -19,9 +19,9 @@ Public Class gpsico
             Dim scourse As Object = context.Request("course")
             If IsNumeric(scourse) Then
                 If scourse >= 0 Then
-                    Dim db As inc_map = New inc_map(context)
+                    Dim pfun As inc_map = New inc_map(context)
                     scourse = scourse - 90.0
-                    scourse = db.rad(scourse)
+                    scourse = pfun.rad(scourse)
 
                     Dim x0, y0 As Integer
                     Dim x1, y1 As Double
@@ -33,7 +33,7 @@ Public Class gpsico
                     Dim redPen As New Pen(Brushes.Red, 2)
                     g.DrawLine(redPen, New Point(x0, y0), New Point(CInt(x1), CInt(y1)))
                     redPen.Dispose()
-                    db = Nothing
+                    pfun = Nothing
 
                 End If
             End If

@@ -62,7 +62,7 @@ Public Class inc_map
         Return salt & Convert.ToBase64String(kdf.GetBytes(15))
     End Function
 
-    Public Function GetUserID(ByVal user As String, ByVal pass As String, Optional ByRef rowme As Object = False)
+    Public Function GetUserID(ByVal user As String, ByVal pass As String, Optional ByRef userrow As Object = False)
         Dim db As New inc_map_dbconn(cx)
         Dim dbt As OleDb.OleDbConnection = db.GetDB(True)
         Dim cmd As New OleDb.OleDbCommand
@@ -86,8 +86,8 @@ Public Class inc_map
                 If IsNumeric(ds.Tables(0).Rows(0)("ID")) AndAlso Len(stored) = 32 AndAlso stored = HashPass("" & pass, Left(stored, 12)) Then
                     bok = True
                     irec = ds.Tables(0).Rows(0)("ID")
-                    If rowme Then
-                        rowme = ds.Tables(0).Rows(0)
+                    If userrow Then
+                        userrow = ds.Tables(0).Rows(0)
                     End If
                 End If
             End If

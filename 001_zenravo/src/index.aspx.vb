@@ -36,9 +36,9 @@ Public Class index
         End If
         Dim the_user_id As Integer = -1
         Dim mmap As New zenravo.inc_map(Context)
-        Dim the_t_d As Object = True
+        Dim userrow As Object = True
         If Len(us) > 0 And Len(ps) > 0 Then
-            the_user_id = mmap.GetUserID(us, ps, the_t_d)
+            the_user_id = mmap.GetUserID(us, ps, userrow)
         End If
         ' The session is written only after the credentials resolve to a user ID.
         If the_user_id > 0 Then
@@ -106,8 +106,8 @@ Public Class index
                 Dim mydb As New inc_map_dbconn(Context)
 
                 html = "<div class=""tab_title"" onclick=""showtabpage(1);"">位置</div><div id=""c1"" class=""tab_content"">" + endl
-                html &= "<a href=""#"" onclick=""showlocation('" & JsAttr(the_t_d("user")) & "');"""
-                html &= ">自己 " & HtmlText(the_t_d("l_date")) & "</a><br />" & endl
+                html &= "<a href=""#"" onclick=""showlocation('" & JsAttr(userrow("user")) & "');"""
+                html &= ">自己 " & HtmlText(userrow("l_date")) & "</a><br />" & endl
                 If mydb.GetRecords(cmd, tb) = True Then
                     For Each r As Object In tb
                         html &= "<a href=""#"" onclick=""showlocation('" & JsAttr(r("user")) & "');"""

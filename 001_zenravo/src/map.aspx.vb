@@ -38,9 +38,9 @@ Public Class map
         Dim userid As Integer = -1
 
         Dim pfun As New inc_map(Context)
-        Dim meme As Object = True
+        Dim userrow As Object = True
         If Len(suser) > 0 And Len(spass) > 0 Then
-            userid = pfun.GetUserID(suser, spass, meme)
+            userid = pfun.GetUserID(suser, spass, userrow)
         End If
 
         If userid > 0 Then

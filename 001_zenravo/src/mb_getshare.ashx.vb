@@ -20,8 +20,8 @@ Public Class mb_getshare
         If (Len(user) = 0 Or Len(pass) = 0) Then
             pfun.WriteResult(300, "Invalid arguments!")
         End If
-        Dim ispass As Object = True
-        Dim uid As Integer = pfun.GetUserID(user, pass, ispass)
+        Dim userrow As Object = True
+        Dim uid As Integer = pfun.GetUserID(user, pass, userrow)
 
         ' 删除共享
         If uid > 0 Then
@@ -114,20 +114,20 @@ Public Class mb_getshare
             ' 返回共享列表数据
             If oper = "oper_sharelistdata" Then
                 Dim parser As New CGPSParse(context)
-                If Len(target) <= 0 And IsNumeric(ispass("l_latitude")) And IsNumeric(ispass("l_longitude")) Then
-                    Dim tmp As Double = ispass("l_latitude")
-                    Dim lng As Double = ispass("l_longitude")
-                    Dim nlng As Double = lng, nlat As Double = tmp
-                    If IsNumeric(lng) And IsNumeric(tmp) Then
-                        parser.Parse(lng, tmp, nlng, nlat)
+                If Len(target) <= 0 And IsNumeric(userrow("l_latitude")) And IsNumeric(userrow("l_longitude")) Then
+                    Dim lat As Double = userrow("l_latitude")
+                    Dim lng As Double = userrow("l_longitude")
+                    Dim nlng As Double = lng, nlat As Double = lat
+                    If IsNumeric(lng) And IsNumeric(lat) Then
+                        parser.Parse(lng, lat, nlng, nlat)
                     End If
-                    context.Response.Write(ispass("user") & "|" & Math.Round(nlat, 5) & "|" & Math.Round(nlng, 5) & "|")
-                    context.Response.Write(ispass("l_date") & "|" & Math.Round(tmp, 5) & "|" & Math.Round(lng, 5))
-                    context.Response.Write("|" & ispass("name"))
+                    context.Response.Write(userrow("user") & "|" & Math.Round(nlat, 5) & "|" & Math.Round(nlng, 5) & "|")
+                    context.Response.Write(userrow("l_date") & "|" & Math.Round(lat, 5) & "|" & Math.Round(lng, 5))
+                    context.Response.Write("|" & userrow("name"))
                 Else
-                    context.Response.Write(ispass("user") & "|-370|-1|")
-                    context.Response.Write(ispass("l_date") & "|-1|-1")
-                    context.Response.Write("|" & ispass("name"))
+                    context.Response.Write(userrow("user") & "|-370|-1|")
+                    context.Response.Write(userrow("l_date") & "|-1|-1")
+                    context.Response.Write("|" & userrow("name"))
                 End If
                 context.Response.Write(pfun.endl)
                 ' 若target不为空 则只返回target位置
@@ -157,14 +157,14 @@ Public Class mb_getshare
                 If rid Then
                     For Each row As Object In rows
                         If IsNumeric(row("l_latitude")) And IsNumeric(row("l_longitude")) Then
-                            Dim tmp As Double = row("l_longitude")
-                            Dim lng As Double = row("l_latitude")
-                            Dim nlng As Double = tmp, nlat As Double = lng
-                            If IsNumeric(tmp) And IsNumeric(lng) Then
-                                parser.Parse(tmp, lng, nlng, nlat)
+                            Dim lng As Double = row("l_longitude")
+                            Dim lat As Double = row("l_latitude")
+                            Dim nlng As Double = lng, nlat As Double = lat
+                            If IsNumeric(lng) And IsNumeric(lat) Then
+                                parser.Parse(lng, lat, nlng, nlat)
                             End If
                             context.Response.Write(row("user") & "|" & Math.Round(nlat, 5) & "|" & Math.Round(nlng, 5) & "|")
-                            context.Response.Write(row("l_date") & "|" & Math.Round(lng, 5) & "|" & Math.Round(tmp, 5))
+                            context.Response.Write(row("l_date") & "|" & Math.Round(lat, 5) & "|" & Math.Round(lng, 5))
                             context.Response.Write("|" & row("name"))
                         Else
                             context.Response.Write(row("user") & "|-370|-1|")

@@ -25,8 +25,8 @@ Public Class mb_tracks
         End If
 
         Dim userid As Integer
-        Dim md5 As Object = True
-        userid = pfun.GetUserID(user, pass, md5)
+        Dim userrow As Object = True
+        userid = pfun.GetUserID(user, pass, userrow)
 
         If userid <= 0 Then
             pfun = Nothing
