@@ -24,9 +24,9 @@ Public Class getpts
             _sqlcommand.Connection = m_conn
 
             _sqlcommand.CommandText = "SELECT * from gpslist where mobile=? and gid=? order by wdate;"
-            _sqlcommand.Parameters.Add(New OleDb.OleDbParameter("@P1", OleDb.OleDbType.VarChar, 16))
+            _sqlcommand.Parameters.Add(New OleDb.OleDbParameter("@P1", OleDb.OleDbType.VarChar, inc_map_dbconn.column_len_mobile))
             _sqlcommand.Parameters("@P1").Value = smobile
-            _sqlcommand.Parameters.Add(New OleDb.OleDbParameter("@P2", OleDb.OleDbType.VarChar, 12))
+            _sqlcommand.Parameters.Add(New OleDb.OleDbParameter("@P2", OleDb.OleDbType.VarChar, inc_map_dbconn.column_len_gid))
             _sqlcommand.Parameters("@P2").Value = sTaskId
 
             Dim _sqladapter As New OleDbDataAdapter(_sqlcommand)

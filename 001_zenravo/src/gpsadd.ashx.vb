@@ -73,7 +73,7 @@ Public Class gpsadd
             End If
         End If
 
-        If ((stype And LOGTYPE_TRACK) Or (Len(smobile) >= 6)) And Len(sTaskId) = 12 And IsNumeric(sx) And IsNumeric(sy) And IsNumeric(sspeed) Then
+        If ((stype And LOGTYPE_TRACK) Or (Len(smobile) >= 6)) And Len(sTaskId) = inc_map_dbconn.column_len_gid And IsNumeric(sx) And IsNumeric(sy) And IsNumeric(sspeed) Then
             Dim cdb As New OleDbConnection()
             Dim db1 As New inc_map_dbconn(context)
             cdb = db1.GetDB(True)
@@ -84,7 +84,7 @@ Public Class gpsadd
             _sqlcommand.CommandText = "INSERT INTO gpslist([user],mobile,x,y,speed,course,gid,wdate) VALUES(?,?,?,?,?,?,?,?);"
             _sqlcommand.Parameters.Add(New OleDb.OleDbParameter("@P0", OleDb.OleDbType.Integer))
             _sqlcommand.Parameters("@P0").Value = id
-            _sqlcommand.Parameters.Add(New OleDb.OleDbParameter("@P1", OleDb.OleDbType.VarChar, 16))
+            _sqlcommand.Parameters.Add(New OleDb.OleDbParameter("@P1", OleDb.OleDbType.VarChar, inc_map_dbconn.column_len_mobile))
             _sqlcommand.Parameters("@P1").Value = CStr(smobile)
             _sqlcommand.Parameters.Add(New OleDb.OleDbParameter("@P2", OleDb.OleDbType.Double))
             _sqlcommand.Parameters("@P2").Value = CDbl(sx)
@@ -93,7 +93,7 @@ Public Class gpsadd
             _sqlcommand.Parameters.Add(New OleDb.OleDbParameter("@P4", OleDb.OleDbType.Double))
             _sqlcommand.Parameters("@P4").Value = CSng(sspeed)
             _sqlcommand.Parameters.Add(New OleDb.OleDbParameter("@course", scourse))
-            _sqlcommand.Parameters.Add(New OleDb.OleDbParameter("@P5", OleDb.OleDbType.VarChar, 12))
+            _sqlcommand.Parameters.Add(New OleDb.OleDbParameter("@P5", OleDb.OleDbType.VarChar, inc_map_dbconn.column_len_gid))
             _sqlcommand.Parameters("@P5").Value = CStr(sTaskId)
             _sqlcommand.Parameters.Add(New OleDb.OleDbParameter("@P6", OleDb.OleDbType.Date))
             _sqlcommand.Parameters("@P6").Value = dtm

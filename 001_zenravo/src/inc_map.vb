@@ -67,7 +67,7 @@ Public Class inc_map
         Dim dbt As OleDb.OleDbConnection = db.GetDB(True)
         Dim cmd As New OleDb.OleDbCommand
         cmd.CommandText = "SELECT * FROM [users] WHERE user=?;"
-        cmd.Parameters.Add(New OleDb.OleDbParameter("@P1", System.Data.OleDb.OleDbType.VarChar, 20))
+        cmd.Parameters.Add(New OleDb.OleDbParameter("@P1", System.Data.OleDb.OleDbType.VarChar, inc_map_dbconn.column_len_user))
         cmd.Parameters("@P1").Value = user
 
 
@@ -83,7 +83,7 @@ Public Class inc_map
             If ds.Tables(0).Rows.Count > 0 Then
                 ' users.pass holds the hash of the password (see HashPass), checked with its salt.
                 Dim stored As String = Convert.ToString(ds.Tables(0).Rows(0)("pass"))
-                If IsNumeric(ds.Tables(0).Rows(0)("ID")) AndAlso Len(stored) = 32 AndAlso stored = HashPass("" & pass, Left(stored, 12)) Then
+                If IsNumeric(ds.Tables(0).Rows(0)("ID")) AndAlso Len(stored) = inc_map_dbconn.column_len_pass AndAlso stored = HashPass("" & pass, Left(stored, 12)) Then
                     bok = True
                     irec = ds.Tables(0).Rows(0)("ID")
                     If userrow Then

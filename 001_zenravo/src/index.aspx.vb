@@ -55,7 +55,7 @@ Public Class index
             Dim cmd As New OleDbCommand
             ' Only a 12-character gid is accepted, matching the VarChar(12) parameter. The user
             ' filter limits the delete to the caller's own routes.
-            If cm = "delete" And Len(m_gid) = 12 Then
+            If cm = "delete" And Len(m_gid) = inc_map_dbconn.column_len_gid Then
                 ' This stays in force until the delete is done. Err.Description below reports a
                 ' failed delete.
                 On Error Resume Next
@@ -65,7 +65,7 @@ Public Class index
                 ' added in the order they appear in the SQL.
                 cmd.Parameters.Add(New OleDbParameter("@P1", OleDbType.Integer))
                 cmd.Parameters("@P1").Value = the_user_id
-                cmd.Parameters.Add(New OleDbParameter("@P2", OleDbType.VarChar, 12))
+                cmd.Parameters.Add(New OleDbParameter("@P2", OleDbType.VarChar, inc_map_dbconn.column_len_gid))
                 cmd.Parameters("@P2").Value = m_gid
                 Dim ndeleted As Integer = mydbconn.ExecuteCmd(cmd)
                 If ndeleted > 0 Then

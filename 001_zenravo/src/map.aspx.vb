@@ -48,12 +48,12 @@ Public Class map
             Dim db As New inc_map_dbconn(Context)
             Dim cmd As New OleDbCommand
             If command = "showguiji" Then
-                If Len(m_gid) = 12 Then
+                If Len(m_gid) = inc_map_dbconn.column_len_gid Then
                     cmd.CommandText = "SELECT * FROM gpslist WHERE ( user=? ) and gid=? ORDER BY wdate ASC;"
                     cmd.Parameters.Clear()
                     cmd.Parameters.Add(New OleDbParameter("@P1", System.Data.OleDb.OleDbType.Integer))
                     cmd.Parameters("@P1").Value = userid
-                    cmd.Parameters.Add(New OleDbParameter("@P2", System.Data.OleDb.OleDbType.VarChar, 12))
+                    cmd.Parameters.Add(New OleDbParameter("@P2", System.Data.OleDb.OleDbType.VarChar, inc_map_dbconn.column_len_gid))
                     cmd.Parameters("@P2").Value = m_gid
                     If db.GetRecords(cmd, m_rows) = True Then
                         m_gpsparse = New CGPSParse(Context)

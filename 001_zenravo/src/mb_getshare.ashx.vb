@@ -137,7 +137,7 @@ Public Class mb_getshare
                     sqlstr = "SELECT * FROM [users] WHERE [user]=? AND ([users].ID=? OR [users].ID IN (SELECT [shares].[from] FROM [shares] WHERE [shares].[to]=?));"
                     cmd = New OleDbCommand
                     cmd.CommandText = sqlstr
-                    cmd.Parameters.Add(New OleDbParameter("@P1", OleDbType.VarChar, 20))
+                    cmd.Parameters.Add(New OleDbParameter("@P1", OleDbType.VarChar, inc_map_dbconn.column_len_user))
                     cmd.Parameters("@P1").Value = target
                     cmd.Parameters.Add(New OleDbParameter("@P2", OleDbType.Integer))
                     cmd.Parameters("@P2").Value = uid

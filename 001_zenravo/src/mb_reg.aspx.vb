@@ -21,7 +21,7 @@ Partial Public Class mb_reg
             cmd2 = New OleDbCommand
             sqlstr2 = "SELECT * FROM [users] WHERE user=?"
             cmd2.CommandText = sqlstr2
-            cmd2.Parameters.Add(New OleDbParameter("@P1", OleDbType.VarChar, 20))
+            cmd2.Parameters.Add(New OleDbParameter("@P1", OleDbType.VarChar, inc_map_dbconn.column_len_user))
             cmd2.Parameters("@P1").Value = regUser
             cmd2.Connection = dbc2
             adp2 = New OleDbDataAdapter(cmd2)
