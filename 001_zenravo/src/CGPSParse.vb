@@ -83,7 +83,6 @@ Public Class CGPSParse
         fs.Read(ByteVal, 0, size)
         fs.Close()
         fs = Nothing
-        Dim newsize As Integer = 4    ' 4 Bytes
         Dim I As Integer = 0
         Dim c As Integer = 0
         For I = 0 To (ByteVal.Length - 1) / 4 - 1

@@ -11,7 +11,7 @@ Public Class gpsadd
     Public endl As String = vbCrLf
     Private Const LOGTYPE_LOCATION As Integer = &H1
     Private Const LOGTYPE_TRACK As Integer = &H2
-    Private Const lOGTYPE_ALL As Integer = &H3
+    Private Const LOGTYPE_ALL As Integer = &H3
 
     Sub ProcessRequest(ByVal context As HttpContext) Implements IHttpHandler.ProcessRequest
         context.Response.ContentType = "text/plain"
@@ -74,9 +74,8 @@ Public Class gpsadd
         End If
 
         If ((stype And LOGTYPE_TRACK) Or (Len(smobile) >= 6)) And Len(sTaskId) = inc_map_dbconn.column_len_gid And IsNumeric(sx) And IsNumeric(sy) And IsNumeric(sspeed) Then
-            Dim cdb As New OleDbConnection()
             Dim db1 As New inc_map_dbconn(context)
-            cdb = db1.GetDB(True)
+            Dim cdb As OleDbConnection = db1.GetDB(True)
 
             Dim _sqlcommand As New OleDbCommand()
             _sqlcommand.Connection = cdb

@@ -78,13 +78,11 @@ Public Class inc_map
 
 
         Dim irec As Integer = -1
-        Dim bok As Boolean = False
         If ds.Tables.Count > 0 Then
             If ds.Tables(0).Rows.Count > 0 Then
                 ' users.pass holds the hash of the password (see HashPass), checked with its salt.
                 Dim stored As String = Convert.ToString(ds.Tables(0).Rows(0)("pass"))
                 If IsNumeric(ds.Tables(0).Rows(0)("ID")) AndAlso Len(stored) = inc_map_dbconn.column_len_pass AndAlso stored = HashPass("" & pass, Left(stored, 12)) Then
-                    bok = True
                     irec = ds.Tables(0).Rows(0)("ID")
                     If userrow Then
                         userrow = ds.Tables(0).Rows(0)

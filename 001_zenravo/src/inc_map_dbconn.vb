@@ -54,8 +54,6 @@ Public Class inc_map_dbconn
         End Try
 
         Dim bok As Boolean = False
-        Dim irec As Integer = -1
-        Dim t_bgetone As Boolean = False
         If ds.Tables.Count > 0 Then
             If ds.Tables(0).Rows.Count > 0 Then
                 rows = ds.Tables(0).Rows

@@ -2,7 +2,6 @@ Imports System.Data.OleDb
 
 Public Class index
     Inherits System.Web.UI.Page
-    Dim m_bok As Boolean = False
     Dim m_tb As DataTable
     Dim endl As String = Chr(13) + Chr(10)
     Dim m_gpsparse As CGPSParse
@@ -145,7 +144,6 @@ Public Class index
     Public Function get_GPS_Pts()
 
         Dim i As Integer = 0
-        Dim ii As Integer = 1
         Dim gjhtml As String = ""
         Dim dist As Double
         Dim dist_all As Double
@@ -187,7 +185,6 @@ Public Class index
 
                     gjhtml += "," & mmap.TimeToDouble(row("wdate"))
                     gjhtml += "," & Math.Round(row("speed"), 2)
-                    ii += 1
                     old_d_dist = dist_all
                 Else
 

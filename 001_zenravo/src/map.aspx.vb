@@ -10,7 +10,6 @@ Imports System.Web.UI.HtmlControls
 Public Class map
     Inherits System.Web.UI.Page
 
-    Dim m_bok As Boolean = False
     Dim m_rows As System.Data.DataRowCollection
     Dim endl As String = vbCrLf
     Private m_gpsparse As CGPSParse
@@ -88,7 +87,7 @@ Public Class map
                             user_pts &= "var gps_pts = new Array(" & endl
                             user_pts &= "["
                             user_pts &= Math.Round(px, 5) & "," & Math.Round(py, 5)
-                            user_pts &= "," & pmap.TimeToDouble(_rows(0)("l_date")) / 1.0
+                            user_pts &= "," & pmap.TimeToDouble(_rows(0)("l_date"))
                             user_pts &= "," & Math.Round(dr("l_speed"), 2)
                             user_pts &= "," & Math.Round(latitude, 5) & "," & Math.Round(longitude, 5)
                             user_pts &= ",0"
@@ -118,11 +117,9 @@ Public Class map
     End Function
     Function get_GPS_Pts()
         Dim i As Integer
-        Dim six As Integer
         Dim ddis As Double
         Dim cmds As String = ""
         i = 0
-        six = 1
         Dim _dtbegin As Date
         Dim _dtend As Date
         If IsDBNull(m_rows) = False Then
@@ -155,7 +152,6 @@ Public Class map
                 If i = 0 Or (ddistotal - ddis) > 1 Or i = (m_rows.Count - 1) Then
                     cmds &= "," & pmap.TimeToDouble(dr("wdate"))
                     cmds &= "," & Math.Round(dr("speed"), 2)
-                    six = six + 1
                     ddis = ddistotal
                 Else
                     ' don't write this point , write last point info
