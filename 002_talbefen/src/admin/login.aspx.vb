@@ -29,13 +29,13 @@ Public Class admin_login
         If cert.IsPresent AndAlso (cert.IsValid And cert.Get("Subject O") = "FenmeTra.COM" And cert.Get("Subject CN") = "loginuser") Then
             login()
         End If
-        Dim usernme = Request("username")
+        Dim username = Request("username")
         Dim pwd = Request("password")
         ' The administrator's name and password are web.config's appSettings admin_username and admin_password.
         Dim cfg = System.Configuration.ConfigurationManager.AppSettings
-        If Len(cfg("admin_password")) > 0 And usernme = cfg("admin_username") And pwd = cfg("admin_password") Then
+        If Len(cfg("admin_password")) > 0 And username = cfg("admin_username") And pwd = cfg("admin_password") Then
             login()
-        ElseIf usernme <> "" Or pwd <> "" Then
+        ElseIf username <> "" Or pwd <> "" Then
             pub_msgtext = "登录失败，用户名、密码错误！"
         End If
     End Sub

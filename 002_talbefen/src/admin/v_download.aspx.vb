@@ -33,7 +33,7 @@ Partial Public Class v_download
     Protected Sub GridView1_RowCommand(ByVal sender As Object, _
         ByVal e As System.Web.UI.WebControls.GridViewCommandEventArgs) Handles GridView1.RowCommand
         Dim my_getdate As String, my_geturl As String
-        Dim my_rander As WebClient
+        Dim my_webclient As WebClient
         Dim my_downstream As IO.Stream
         Dim my_readstream As IO.StreamReader
         Dim my_ret As String
@@ -46,17 +46,17 @@ Partial Public Class v_download
             pub_dbserver.DeleteCommand = "DELETE reg_softlist WHERE id=?"
         End If
         If e.CommandName = "RandFile" Then
-            my_rander = New WebClient
+            my_webclient = New WebClient
             ' CDate throws if the argument is not a date. The short date text depends on the
             ' server culture.
             my_getdate = FormatDateTime(CDate(e.CommandArgument), DateFormat.ShortDate)
             my_geturl = "http://www.softvendor.example/other/admin/rand_downid.asp?soft=" + m_sinfo.tab_reg + "&softdate=" + my_getdate
-            my_downstream = my_rander.OpenRead(my_geturl)
+            my_downstream = my_webclient.OpenRead(my_geturl)
             ' The response is decoded as code page 936 and placed in the label as it is.
             my_readstream = New IO.StreamReader(my_downstream, Encoding.GetEncoding(936))
             my_ret = my_readstream.ReadToEnd()
             my_readstream.Close()
-            my_rander.Dispose()
+            my_webclient.Dispose()
             m_info.Text = my_ret
             UpdatePanel1.DataBind()
         End If

@@ -62,30 +62,30 @@ Partial Public Class v_fpinfo
     End Sub
     Protected Sub GridView1_RowCommand(ByVal sender As Object, _
         ByVal e As System.Web.UI.WebControls.GridViewCommandEventArgs) Handles GridView1.RowCommand
-        Dim rowindex As Integer
+        Dim cur_id As Integer
 
         ' This runs for every command, so a non-numeric argument throws. The value is used both as
         ' the fp_info id and as the argument to SetLineColor.
-        rowindex = Convert.ToInt32(e.CommandArgument)
+        cur_id = Convert.ToInt32(e.CommandArgument)
         If e.CommandName = "showedit" Then
             m_db_edit.SelectCommand = "select * from [fp_info] where id=" + _
-                rowindex.ToString() + ";"
+                cur_id.ToString() + ";"
             UpdatePanel3.DataBind()
 
-            m_pubfun.SetLineColor(GridView1, rowindex)
+            m_pubfun.SetLineColor(GridView1, cur_id)
         End If
     End Sub
     Protected Sub DetailsView_Edit_ItemCommand(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.DetailsViewCommandEventArgs) Handles DetailsView_Edit.ItemCommand
-        Dim rowindex As Integer
-        Dim varint As Integer
+        Dim cur_id As Integer
+        Dim index As Integer
 
-        varint = Convert.ToInt32(e.CommandArgument)
+        index = Convert.ToInt32(e.CommandArgument)
         ' The record id comes from the view's data key, and the select is reset so the view
         ' reloads that same record.
-        rowindex = Convert.ToInt32(DetailsView_Edit.DataKey.Value)
+        cur_id = Convert.ToInt32(DetailsView_Edit.DataKey.Value)
 
         m_db_edit.SelectCommand = "select * from [fp_info] where id=" + _
-                rowindex.ToString() + ";"
+                cur_id.ToString() + ";"
         If e.CommandName = "Update" Then
             ' Positional parameters must be fp_state, remark, id, in that order.
             m_db_edit.UpdateCommand = "Update [fp_info] set " + _

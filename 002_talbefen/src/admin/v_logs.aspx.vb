@@ -88,21 +88,21 @@ Public Class v_logs
     End Sub
 
     Protected Sub GridView1_RowCommand(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewCommandEventArgs) Handles GridView1.RowCommand
-        Dim gid As Integer
+        Dim cur_id As Integer
 
-        gid = Convert.ToInt32(e.CommandArgument)
+        cur_id = Convert.ToInt32(e.CommandArgument)
         If e.CommandName = "showedit" Then
-            m_db_edit.SelectCommand = "select * from [logs] where id=" & gid.ToString & ";"
+            m_db_edit.SelectCommand = "select * from [logs] where id=" & cur_id.ToString & ";"
             UpdatePanel3.DataBind()
-            m_pubfun.SetLineColor(GridView1, gid)
+            m_pubfun.SetLineColor(GridView1, cur_id)
         End If
     End Sub
 
     Protected Sub DetailsView_Edit_ItemCommand(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.DetailsViewCommandEventArgs) Handles DetailsView_Edit.ItemCommand
-        Dim gid As Integer = Convert.ToInt32(e.CommandArgument)
-        Dim user_id As Integer
-        user_id = Convert.ToInt32(DetailsView_Edit.DataKey.Value)
-        m_db_edit.SelectCommand = "select * from [logs] where id=" & user_id.ToString & ";"
+        Dim index As Integer = Convert.ToInt32(e.CommandArgument)
+        Dim cur_id As Integer
+        cur_id = Convert.ToInt32(DetailsView_Edit.DataKey.Value)
+        m_db_edit.SelectCommand = "select * from [logs] where id=" & cur_id.ToString & ";"
 
         If e.CommandName = "Update" Then
             ' The ? placeholders bind by position, so remark must come before id.

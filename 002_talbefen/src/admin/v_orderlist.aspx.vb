@@ -73,7 +73,7 @@ Public Class v_orderlist
         i_cmd1 = New OleDb.OleDbCommand
         i_ds = New DataSet
 
-        'compulate the sbfee '上周结算帐户余额统计
+        'compute the sbfee '上周结算帐户余额统计
         sqltext = "SELECT sum(amount) as a from pay where state_code=20 and date>='" & start_day & "' and date<'" & end_day _
             & "' and orderno like '%-10141-%'"
         i_cmd1.CommandText = sqltext
@@ -87,7 +87,7 @@ Public Class v_orderlist
             End If
         End If
 
-        'compulate the sbfee '截止到当天今日付款帐户余额统计
+        'compute the sbfee '截止到当天今日付款帐户余额统计
         sqltext = "SELECT sum(amount) as a from pay where state_code=20 and date>='" & nowday _
             & "' and date<'" & nowday.AddDays(1) & "' and orderno like '%-10141-%'"
         ' Empties the table so the next Fill does not add rows behind the previous result.
@@ -101,7 +101,7 @@ Public Class v_orderlist
             End If
         End If
 
-        'compulate the sbfee '今日入帐
+        'compute the sbfee '今日入帐
         sqltext = "SELECT sum(amount) as a from pay where state_code=20 and date>='" & start_day & "' and orderno like '%-10141-%'"
         i_ds.Clear()
         i_cmd1.CommandText = sqltext
@@ -120,7 +120,7 @@ Public Class v_orderlist
         ' is taken off to show the last day included.
         sqltext = sqltext & "结算日期：" & start_day & " 到 " & end_day.AddDays(-1) & " （星期" & (Weekday(start_day) - 1) & " - 星期" & (Weekday(end_day.AddDays(-1)) - 1) & "）</td></tr>"
 
-        'compulate the sbfee '帐户金额：132.4+20=152.4
+        'compute the sbfee '帐户金额：132.4+20=152.4
         sqltext = sqltext & "<tr><td class=""td_detail"">结算金额：" & i & "</td>"
         sqltext = sqltext & "<td class=""td_detail"">帐户金额：" & j - countday & "+" & countday & "=" & j & "</td>"
         ' The balance after settlement removes last week's total i from j.

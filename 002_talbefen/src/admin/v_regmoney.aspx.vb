@@ -48,19 +48,19 @@ Public Class v_regmoney
             ' On this page CommandArgument is the row index, mapped to the record id through
             ' DataKeys.
             Dim index As Integer = Convert.ToInt32(e.CommandArgument)
-            Dim user_id As Integer = Convert.ToInt32(GridView1.DataKeys(index).Value)
-            m_db_detail.SelectCommand = "select * from [regmoney] where id=" + user_id.ToString + ";"
+            Dim cur_id As Integer = Convert.ToInt32(GridView1.DataKeys(index).Value)
+            m_db_detail.SelectCommand = "select * from [regmoney] where id=" + cur_id.ToString + ";"
             UpdatePanel2.DataBind()
-            m_pubfun.SetLineColor(Me.GridView1, user_id)
+            m_pubfun.SetLineColor(Me.GridView1, cur_id)
         End If
     End Sub
 
     Protected Sub DetailsView1_ItemCommand(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.DetailsViewCommandEventArgs) Handles DetailsView1.ItemCommand
         Dim index As Integer = Convert.ToInt32(e.CommandArgument)
-        Dim user_id As Integer = Convert.ToInt32(DetailsView1.DataKey.Value)
+        Dim cur_id As Integer = Convert.ToInt32(DetailsView1.DataKey.Value)
         ' The select is set again so the detail view still shows the same record after its
         ' command.
-        m_db_detail.SelectCommand = "select * from [regmoney] where id=" + user_id.ToString + ";"
+        m_db_detail.SelectCommand = "select * from [regmoney] where id=" + cur_id.ToString + ";"
         If e.CommandName = "Update" Then
             ' The placeholders are positional: result is bound first, then id.
             m_db_detail.UpdateCommand = "Update [regmoney] SET result=? where id=?;"

@@ -28,7 +28,7 @@ Partial Public Class login
         Dim oada_pub As OleDbDataAdapter
         Dim ds_pub As DataSet
 
-        Dim cocket_pub As HttpCookie
+        Dim cookie As HttpCookie
 
         Dim strsmf_loginid As Object
 
@@ -173,8 +173,8 @@ Partial Public Class login
         '个软件独立sesion变量
 
         Session.Timeout = 5
-        cocket_pub = New System.Web.HttpCookie("seid", CStr(strsmf_loginid))
-        Response.Cookies.Add(cocket_pub)
+        cookie = New System.Web.HttpCookie("seid", CStr(strsmf_loginid))
+        Response.Cookies.Add(cookie)
 
         m_conn.DBObjDispose(oada_pub, ds_pub, cmm_pub)
 

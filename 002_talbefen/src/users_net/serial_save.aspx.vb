@@ -151,17 +151,17 @@ Partial Public Class serial_save
 
     Sub Outputmsg(ByVal atext As String, ByVal alid As Integer)
         Dim ahtml As String = ""
-        Dim asrcipt As String = ""
+        Dim ascript As String = ""
         ' The text is HTML-encoded, then the encoded "<br />" is turned back into a real tag so
         ' that only line breaks survive as markup.
         ahtml = ahtml & "<p align=left><font color=white>" & Replace(HttpUtility.HtmlEncode(atext), HttpUtility.HtmlEncode("<br />"), "<br />") & "</font></p>" & endl
         ahtml = ahtml & "<script language=""javascript"">" & endl
 
-        asrcipt = Replace(atext, "<br />", endl)
-        asrcipt = Replace(asrcipt, "\r", Chr(13))
-        asrcipt = Replace(asrcipt, "\n", Chr(10))
-        asrcipt = HttpUtility.JavaScriptStringEncode(asrcipt)
-        ahtml = ahtml & "window.alert(""" & asrcipt & """);" & endl
+        ascript = Replace(atext, "<br />", endl)
+        ascript = Replace(ascript, "\r", Chr(13))
+        ascript = Replace(ascript, "\n", Chr(10))
+        ascript = HttpUtility.JavaScriptStringEncode(ascript)
+        ahtml = ahtml & "window.alert(""" & ascript & """);" & endl
         ' A zero id means there is no parent form to re-enable. Otherwise it picks the form named
         ' fm_ssave plus the record id.
         If alid Then
