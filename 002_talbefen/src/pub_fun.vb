@@ -126,7 +126,6 @@ Public Class pub_fun
  ''' and writes nothing.
  ''' </summary>
  Function GetTabListId(ByVal tabname As String, ByVal conn As inc_conn)
-  Dim sqle As String
   Dim oleCmd As OleDb.OleDbCommand
   Dim oleDr As OleDb.OleDbDataAdapter
   Dim newid As Integer = 0
@@ -241,7 +240,7 @@ Public Class pub_fun
  ''' </summary>
  Function process_add_pcidnum(ByVal cc As HttpContext, ByVal sinfo As ST_USERS_INFO, ByVal userid As Integer)
   Dim logs As String = ""
-  Dim conn As New inc_conn(CType(cc, HttpContext))
+  Dim conn As New inc_conn(cc)
   Dim oleCmd As New OleDb.OleDbCommand
   Dim oleDr As OleDb.OleDbDataAdapter
   Dim dst As New DataSet

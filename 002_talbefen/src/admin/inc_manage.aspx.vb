@@ -65,17 +65,17 @@ Partial Class m_order_reg
         Dim ds As DataSet = New DataSet()
         adp01.Fill(ds)
 
-        Dim regnew As Boolean = False
+        Dim regexists As Boolean = False
         If ds.Tables.Count > 0 AndAlso ds.Tables(0).Rows.Count > 0 Then
-            regnew = True
+            regexists = True
         End If
 
-        If regnew Then
+        If regexists Then
             m_info.Text = "<script type=""text/javascript"">window.alert(""用户名已存在！"");</script>"
         Else
             m_ordertable.Visible = False
 
-            Dim upcmd As OleDbCommandBuilder = New OleDbCommandBuilder(adp01)
+            Dim cmdbuilder As OleDbCommandBuilder = New OleDbCommandBuilder(adp01)
             Dim row01 As DataRow = ds.Tables(0).NewRow()
             Dim lid As Integer = m_pfun.GetTabListId(tsInfo.tab_reg, m_conn)
             Dim regcode As String
@@ -111,7 +111,7 @@ Partial Class m_order_reg
             End If
 
             ds.Tables(0).Rows.Add(row01)
-            Dim n As Integer = adp01.Update(ds)
+            adp01.Update(ds)
 
             If tsInfo.haspcid Then
                 tsInfo.reg_name = username

@@ -1,5 +1,3 @@
-Imports pub_function
-
 Public Class v_pcids
     Inherits System.Web.UI.Page
     public  m_conn as inc_conn

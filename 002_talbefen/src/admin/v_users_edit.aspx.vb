@@ -80,7 +80,6 @@ Public Class v_users_edit
     End Sub
 
     Protected Sub m_detailsview_ItemCommand(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.DetailsViewCommandEventArgs) Handles m_detailsview.ItemCommand
-        Dim ID As Integer = Val(e.CommandArgument)
         ' The select is rebuilt from the bound record's key so the postback rebinds the same
         ' record.
         Dim userid = Convert.ToInt32(m_detailsview.DataKey.Value)
@@ -105,10 +104,10 @@ Public Class v_users_edit
         e.NewValues("state") = state
         e.NewValues("us_ver") = user_ver
         e.NewValues("reg_serial_num") = reg_serial_num
-        Dim c_groups = CType(m_detailsview.Rows(0).FindControl("o_reg_type"), TextBox).Text
+        Dim reg_type = CType(m_detailsview.Rows(0).FindControl("o_reg_type"), TextBox).Text
 
         Dim pcidtype As Object = CType(m_detailsview.Rows(0).FindControl("o_pcidtype"), TextBox).Text
-        e.NewValues("reg_type") = c_groups
+        e.NewValues("reg_type") = reg_type
         e.NewValues("pcidtype") = pcidtype
 
         ' A rename is cancelled if any record already uses the new name, leaving the stored record
@@ -122,7 +121,7 @@ Public Class v_users_edit
             Dim ds = New DataSet
             adp.Fill(ds)
             If ds.Tables.Count > 0 AndAlso ds.Tables(0).Rows.Count > 0 Then
-                m_qinfo.Text = (("用户名已存在！"))
+                m_qinfo.Text = "用户名已存在！"
                 e.Cancel = True
                 Return
             End If
