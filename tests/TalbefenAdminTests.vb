@@ -4,7 +4,7 @@ Imports System.Net
 Imports System.Text.RegularExpressions
 Imports Xunit
 
-''' <summary>002_talbefen's administration lists and editors (T17-T28), on customers made through admin/inc_manage.aspx.</summary>
+''' <summary>002_talbefen's administration lists and editors, on customers made through admin/inc_manage.aspx.</summary>
 <Collection("talbefen")>
 Public Class TalbefenAdminTests
     ''' <summary>A new customer of the product with two machine codes; returns its name.</summary>

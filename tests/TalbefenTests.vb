@@ -76,7 +76,6 @@ Public Class TalbefenTests
         a.Text("admin/v_users_edit.aspx", f)
     End Sub
 
-    ' T1
     <Fact>
     Public Sub LoginFormAsksForTheExtraCodeShownAsImage()
         Dim c = NewCustomer(1), s = Site.Talbefen()
@@ -89,7 +88,6 @@ Public Class TalbefenTests
         Customer(NewCustomer(1, prefix:="Settle"), 1)
     End Sub
 
-    ' T2, T3
     <Fact>
     Public Sub MenusShowTheCustomerUntilLogout()
         Dim c = NewCustomer(1), s = Customer(c, 1)
@@ -104,7 +102,6 @@ Public Class TalbefenTests
         Assert.Contains("登录时间太长，请重新登录", s.Text("users_net/menu.aspx"))
     End Sub
 
-    ' T4
     <Fact>
     Public Sub DataSavesAndShowsContactData()
         Dim s = Customer(NewCustomer(2), 2)
@@ -117,7 +114,6 @@ Public Class TalbefenTests
         Assert.Contains("checked=""checked""", page)
     End Sub
 
-    ' T5
     <Fact>
     Public Sub ChangepwdChangesTheRegistrationCode()
         Dim c = NewCustomer(3), s = Customer(c, 3)
@@ -126,7 +122,6 @@ Public Class TalbefenTests
         Assert.Contains("登录成功", SoftLogin(Site.Talbefen(), c(0), "newcode99", 3))
     End Sub
 
-    ' T6 (new type), T7
     <Fact>
     Public Sub SerialListsMachineCodeRowsAndSerialSaveSavesOne()
         Dim s = Customer(NewCustomer(1, 3), 1), ids = ListIds(s)
@@ -136,7 +131,6 @@ Public Class TalbefenTests
         Assert.Contains("2024001", s.Text("users_net/how_use.aspx"))
     End Sub
 
-    ' T6 (old type), T8
     <Fact>
     Public Sub OldTypeSerialSavesCodesAndGetlicenseGivesActivationCode()
         Dim s = Customer(NewCustomer(4), 4)
@@ -149,7 +143,6 @@ Public Class TalbefenTests
         Assert.Contains("您还没有提交机器码!", s.Text("users_net/getlicense.aspx?idx=1"))
     End Sub
 
-    ' T9
     <Fact>
     Public Sub HowUseShowsDatesAndMachineCodes()
         Dim page = Customer(NewCustomer(1), 1).Text("users_net/how_use.aspx")
@@ -159,7 +152,6 @@ Public Class TalbefenTests
         Assert.Contains("使用期限", Customer(NewCustomer(5), 5).Text("users_net/how_use.aspx"))
     End Sub
 
-    ' T10, T11, T12
     <Fact>
     Public Sub DowsoftOffersDownloadsThatStartdownRedirects()
         Dim c = NewCustomer(4), s = Customer(c, 4)
@@ -175,7 +167,6 @@ Public Class TalbefenTests
         Assert.EndsWith("/files/oldversion/reg_suppbs/2010.01.027.rar", Location(s.Send(old & "2010/1/2")))
     End Sub
 
-    ' T13
     <Fact>
     Public Sub Softauth1AcceptsTheRegisteredMachine()
         Dim c = NewCustomer(1), s = Customer(c, 1)
@@ -186,7 +177,6 @@ Public Class TalbefenTests
         Assert.Contains("<state>Success</state>", Site.Talbefen().Text("users_net/softauth1.ashx?key=" & Key(c(1), "5150", 1) & "|" & c(0)))
     End Sub
 
-    ' T14
     <Fact>
     Public Sub DecodePrintsTheFieldsOfTheKey()
         Dim k = Key("abc", "4711", 3, New Date(2026, 5, 4))
@@ -195,7 +185,6 @@ Public Class TalbefenTests
         Assert.Equal("reg_supsch", lines(8))
     End Sub
 
-    ' T15
     <Fact>
     Public Sub AdminLoginOpensManage()
         Dim a = Site.Talbefen()
@@ -210,7 +199,6 @@ Public Class TalbefenTests
         Assert.Equal("/admin/login.aspx", Location(a.Send("admin/inc_manage.aspx")))
     End Sub
 
-    ' T16
     <Fact>
     Public Sub IncManageRegistersCustomerAndMailsTheCode()
         Dim a = Site.TalbefenAdmin(), u = Site.Unique("t")
