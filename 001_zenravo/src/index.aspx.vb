@@ -81,21 +81,21 @@ Public Class index
                 cmd.Parameters.Add(New OleDbParameter("@P1", OleDbType.Integer))
                 cmd.Parameters("@P1").Value = the_user_id
                 Dim tb As DataRowCollection = Nothing
-                Dim brh As Boolean = False
+                Dim bfound As Boolean = False
                 Dim html As String = "<div class=""tab_title"" onclick=""showtabpage(0);"">轨迹</div><div id=""c0"" class=""tab_content"">" + endl
                 If mydbconn.GetRecords(cmd, tb) Then
                     For Each r As Object In tb
                         html += "<input type=""checkbox"" name=""selgid"" value=""" & HtmlText(r("gid")) & """ /><a href=# onclick=""ShowGJ( '" & JsAttr(r("gid")) & "' );"""
                         html += ">" & HtmlText(r("gid")) & "</a><br />" & endl
                     Next
-                    brh = True
+                    bfound = True
                 End If
                 html += endl
                 html += "<input type=""button"" value=""删除"" onclick=""DelItem();""></div>" + endl
                 lb_gids.Text = html
-                ' brh reflects whether GetRecords succeeded, not whether any rows came back. On
-                ' failure, the whole tab, including the delete button, is dropped.
-                If brh = False Then
+                ' bfound is False when GetRecords found no track; then the whole tab, including the
+                ' delete button, is dropped.
+                If bfound = False Then
                     lb_info.Text = "未找到此手机号的任何记录!"
                     lb_gids.Text = ""
                 End If

@@ -81,11 +81,11 @@ Public Class mb_tracks
             Dim db As New inc_map_dbconn(cx)
             Dim rec As DataRowCollection = Nothing
             If db.GetRecords(cmd, rec) Then
-                Dim r As Object, ox As Double, oy As Double, nx As Double, ny As Double, int As Integer
+                Dim r As Object, ox As Double, oy As Double, nx As Double, ny As Double, i As Integer
 
                 Dim dr As Double = 0, dist As Double = 0, dx As Double = 0, dy As Double = 0, gl As Double = 0, spd As Double = 0, tmb As DateTime, tme As DateTime
 
-                int = 0
+                i = 0
                 For Each r In rec
                     ox = r("x")
                     oy = r("y")
@@ -98,17 +98,17 @@ Public Class mb_tracks
                         agps.Parse(oy, ox, ny, nx)
                     End If
 
-                    If int <> 0 Then
+                    If i <> 0 Then
                         dr = pfun.GetDistance(dx, dy, ox, oy) 'distance between two point
                         gl = gl + dr 'add to temp distance
                         dist = dist + dr 'total distance
                     End If
 
-                    If int = 0 Then
+                    If i = 0 Then
                         tmb = r("wdate") 'min time
                     End If
 
-                    If int = rec.Count - 1 Then
+                    If i = rec.Count - 1 Then
                         tme = r("wdate") 'max time
                     End If
 
@@ -127,7 +127,7 @@ Public Class mb_tracks
                     cx.Response.Write("|") 'newx
                     cx.Response.Write(Math.Round(ny, 5)) 'newy
 
-                    If gl >= 1 Or int = 0 Or int = rec.Count - 1 Then
+                    If gl >= 1 Or i = 0 Or i = rec.Count - 1 Then
                         gl = 0 'reset temp distance
                         cx.Response.Write("|") 'speed
 
@@ -141,7 +141,7 @@ Public Class mb_tracks
                     End If
 
                     cx.Response.Write(pfun.endl)
-                    int = int + 1
+                    i = i + 1
                 Next r
 
                 Dim tck As New TimeSpan(tme.Ticks - tmb.Ticks) 'total time
