@@ -269,7 +269,7 @@ Public Class inc_conn
 
         Return sinfo
     End Function
-    Public Function GetFiltedText(ByVal text As String) As String
+    Public Function GetFilteredText(ByVal text As String) As String
         Dim newtext As String
         newtext = text
         newtext = Replace(newtext, "SELECT", "", , , vbTextCompare)

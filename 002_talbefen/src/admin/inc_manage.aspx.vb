@@ -42,15 +42,15 @@ Partial Class m_order_reg
             Exit Sub
         End If
         If softid = 7 Or softid = 8 Then
-            Dim dt_01 = New DateTime(1899, 12, 30)
-            Dim dt_02 = Now().ToUniversalTime
-            Dim dt_03 = New TimeSpan(dt_02.Ticks - dt_01.Ticks)
+            Dim dt_base = New DateTime(1899, 12, 30)
+            Dim dt_now = Now().ToUniversalTime
+            Dim dt_span = New TimeSpan(dt_now.Ticks - dt_base.Ticks)
             Dim lx = NextRandomLong(1000000, 9000001)
             Dim tp = "M"
             If softid = 8 Then
                 tp = "Y"
             End If
-            username = "WSMC" + Hex(dt_03.TotalDays) + tp + CStr(lx)
+            username = "WSMC" + Hex(dt_span.TotalDays) + tp + CStr(lx)
         End If
 
         Dim tsInfo = New ST_USERS_INFO

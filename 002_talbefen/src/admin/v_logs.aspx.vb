@@ -50,13 +50,13 @@ Public Class v_logs
     Protected Sub GridView1_DataBound(ByVal sender As Object, ByVal e As System.EventArgs) Handles GridView1.DataBound
 
         Dim i As Integer
-        Dim oper_name As String
+        Dim linedate As String
         Dim LineColor As Drawing.Color
         For i = 0 To (GridView1.Rows.Count - 1)
-            ' Cell 1 must hold the operation text that GetLineColor matches; rows it does not
-            ' match keep their default color.
-            oper_name = GridView1.Rows(i).Cells(1).Text
-            If m_pubfun.GetLineColor(oper_name, LineColor) <> False Then
+            ' Cell 1 holds the date that GetLineColor compares; rows not of today or yesterday keep
+            ' their default color.
+            linedate = GridView1.Rows(i).Cells(1).Text
+            If m_pubfun.GetLineColor(linedate, LineColor) <> False Then
                 GridView1.Rows(i).BackColor = LineColor
             End If
         Next

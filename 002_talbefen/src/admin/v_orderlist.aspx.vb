@@ -189,17 +189,17 @@ Public Class v_orderlist
     End Sub
 
     Protected Sub GridView1_DataBound(ByVal sender As Object, ByVal e As System.EventArgs) Handles GridView1.DataBound
-        Dim lineid As String
+        Dim linedate As String
         Dim i As Integer
         Dim fontcolor As Color
         For i = 0 To GridView1.Rows.Count - 1
-            lineid = GridView1.Rows(i).Cells(2).Text
-            If IsDate(lineid) = False Then
-                lineid = GridView1.Rows(i).Cells(1).Text
+            linedate = GridView1.Rows(i).Cells(2).Text
+            If IsDate(linedate) = False Then
+                linedate = GridView1.Rows(i).Cells(1).Text
             End If
 
             ' Only rows for which GetLineColor returns True are recoloured.
-            If (m_pubfun.GetLineColor(lineid, fontcolor) <> False) Then
+            If (m_pubfun.GetLineColor(linedate, fontcolor) <> False) Then
                 GridView1.Rows(i).BackColor = fontcolor
             End If
         Next

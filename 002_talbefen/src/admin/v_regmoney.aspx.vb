@@ -69,13 +69,13 @@ Public Class v_regmoney
 
     Protected Sub GridView1_DataBound(ByVal sender As Object, ByVal e As System.EventArgs) Handles GridView1.DataBound
         Dim cnt As Integer
-        Dim oneserial As String
+        Dim linedate As String
         Dim rowcolor As Color
         For cnt = 0 To GridView1.Rows.Count - 1
             ' GetLineColor gets the second cell's text; rows for which it returns False keep their
             ' default color.
-            oneserial = GridView1.Rows(cnt).Cells(1).Text
-            If m_pubfun.GetLineColor(oneserial, rowcolor) <> False Then
+            linedate = GridView1.Rows(cnt).Cells(1).Text
+            If m_pubfun.GetLineColor(linedate, rowcolor) <> False Then
                 GridView1.Rows(cnt).BackColor = rowcolor
             End If
         Next

@@ -33,11 +33,11 @@ Partial Public Class v_users
 
     Protected Sub GridView1_DataBound(ByVal sender As Object, ByVal e As System.EventArgs) Handles GridView1.DataBound
         Dim cnt As Integer
-        Dim oneserial As String
+        Dim linedate As String
         Dim rowcolor As Color
         For cnt = 0 To GridView1.Rows.Count - 1
-            oneserial = GridView1.Rows(cnt).Cells(1).Text
-            If m_pubfun.GetLineColor(oneserial, rowcolor) <> False Then
+            linedate = GridView1.Rows(cnt).Cells(1).Text
+            If m_pubfun.GetLineColor(linedate, rowcolor) <> False Then
                 GridView1.Rows(cnt).BackColor = rowcolor
             End If
         Next

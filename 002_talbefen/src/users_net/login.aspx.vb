@@ -30,7 +30,7 @@ Partial Public Class login
 
         Dim cookie As HttpCookie
 
-        Dim strsmf_loginid As Object
+        Dim loginid As Object
 
         m_reg_name = Request("reg_name")
 
@@ -165,15 +165,15 @@ Partial Public Class login
         Using l_rng As New System.Security.Cryptography.RNGCryptoServiceProvider()
             l_rng.GetBytes(l_rndbytes)
         End Using
-        strsmf_loginid = BitConverter.ToString(l_rndbytes).Replace("-", "")
+        loginid = BitConverter.ToString(l_rndbytes).Replace("-", "")
 
         Session("user_data") = m_conn.m_userinfo
-        Session("user_loginid") = strsmf_loginid
+        Session("user_loginid") = loginid
 
         '个软件独立sesion变量
 
         Session.Timeout = 5
-        cookie = New System.Web.HttpCookie("seid", CStr(strsmf_loginid))
+        cookie = New System.Web.HttpCookie("seid", CStr(loginid))
         Response.Cookies.Add(cookie)
 
         m_conn.DBObjDispose(oada_pub, ds_pub, cmm_pub)
